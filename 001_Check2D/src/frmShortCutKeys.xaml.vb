@@ -1,0 +1,6 @@
+''' <summary>
+''' Interaction logic for frmShortCutKeys.xaml
+''' </summary>
+Public Class frmShortCutKeys
+
+End Class

@@ -1,0 +1,7 @@
+''' <summary>
+''' Declares no members, so it has no behaviour of its own.
+''' </summary>
+Public Class clsFindCheckerboard
+
+
+End Class

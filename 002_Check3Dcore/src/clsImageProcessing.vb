@@ -1,0 +1,24 @@
+Imports Emgu.CV
+Imports Emgu.CV.Structure
+
+Public Class clsImageProcessing
+
+
+    Public Shared Function ProcessImages(BitmapInput As Bitmap, IsHistogramAdjustment As Boolean, BrightnessAdjustment As Integer) As Bitmap
+        ' Any failure lands in the empty Catch, so the caller gets Nothing.
+        Try
+            Dim imageImage As Image(Of Bgr, Byte) = New Image(Of Bgr, Byte)(BitmapInput)
+            If IsHistogramAdjustment Then
+                imageImage._EqualizeHist()
+            Else
+                Dim deltaValue As Bgr = New Bgr(BrightnessAdjustment, BrightnessAdjustment, BrightnessAdjustment)
+                ' A negative amount darkens; byte channels clip at 0 and 255 instead of wrapping.
+                imageImage = imageImage.[Add](deltaValue)
+            End If
+
+            Return imageImage.Bitmap
+        Catch
+        End Try
+    End Function
+
+End Class

@@ -1,0 +1,3 @@
+Partial Public Class ctrlDistortionMap
+
+End Class
