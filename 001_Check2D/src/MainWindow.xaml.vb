@@ -49,7 +49,7 @@ Class MainWindow
         CalibrationLibrary.PopulateMe(CalibrationFolder, My.Application.MainWindow)
         Console.WriteLine(stp.ElapsedMilliseconds)
 
-        MarkerConfigLibrary.PopulateMe(My.Application.MainWindow, Check3Dcore.clsMode.MODE.Check2D)
+        MarkerConfigLibrary.PopulateMe(My.Application.MainWindow, Check3Dcore.clsMode.MODE.C2D)
         Console.WriteLine(stp.ElapsedMilliseconds)
 
         ' Settings are loaded after the libraries and before the check boxes are set from them.
@@ -171,8 +171,8 @@ Class MainWindow
             'If no camera calibration was selected set it to the currently selected one
             CurrentTrial.CameraCalibrationUniqueID = CalibrationLibrary.CameraCalibrationUniqueID
         Else
-            'Check that we have the marker template installed.  If not issue a warning to the user
-            If clsMarkerConfig.IsMarkerTemplateOnMachine(ConfigAtTrial) Then
+            'Check that we have the calibration installed.  If not issue a warning to the user
+            If IO.File.Exists(IO.Path.Combine(CalibrationFolder, CalibrationAtTrial & "." & clsCheck2Dcalibration.Ext)) Then
                 'Set the trial's calibration as the current calibration
                 CalibrationLibrary.CameraCalibrationUniqueID = CalibrationAtTrial
             Else

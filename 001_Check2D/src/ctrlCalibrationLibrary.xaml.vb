@@ -65,7 +65,7 @@ Public Class ctrlCalibrationLibrary
         ' The main window is dimmed while a modal form is open. Every exit path must set it back
         ' to 1.
         MainWindow.Opacity = 0.5
-        Dim frmCalibrateCamera As New frmCalibrateCamera(CurrentCalibration.CameraCalibration.files, 0, CSng(CurrentCalibration.CameraCalibration.SquareSize), CInt(CurrentCalibration.CameraCalibration.SquareCount.Height), clsMode.MODE.OFFLINE, CurrentCalibration)
+        Dim frmCalibrateCamera As New frmCalibrateCamera(CurrentCalibration.CameraCalibration.files, 0, CSng(CurrentCalibration.CameraCalibration.SquareSize), CInt(CurrentCalibration.CameraCalibration.SquareCount.Height), clsMode.MODE.C2D, CurrentCalibration)
         frmCalibrateCamera.Owner = MainWindow
         If frmCalibrateCamera.ShowDialog Then
             CurrentCalibration.CameraCalibration = frmCalibrateCamera.CurrentCalibration
@@ -81,7 +81,7 @@ Public Class ctrlCalibrationLibrary
     Public Event _CalibrationLibraryChanged As SimpleDelegate
     Sub CalibrateCamera()
         MainWindow.Opacity = 0.5
-        Dim frmConfig As New frmDefineParameters(clsCalibrationConfig.SetupMode.OFFLINE, clsMode.MODE.OFFLINE)
+        Dim frmConfig As New frmDefineParameters(clsCalibrationConfig.SetupMode.CalibrationSetup, clsMode.MODE.C2D)
         frmConfig.Owner = MainWindow
         ' Cancelling the setup form ends here, so it has to restore opacity itself.
         If frmConfig.ShowDialog() = False Then
@@ -99,7 +99,7 @@ Public Class ctrlCalibrationLibrary
                                                              CalibrationConfig.SquareSize,
                                                              CalibrationConfig.SquareCount,
                                                              frmConfig.FileExtension,
-                                                             clsMode.MODE.OFFLINE)
+                                                             clsMode.MODE.C2D)
         frmCalibrateCamera.Owner = MainWindow
         If frmCalibrateCamera.ShowDialog Then
             CurrentCalibration.Description = frmCalibrateCamera.Description

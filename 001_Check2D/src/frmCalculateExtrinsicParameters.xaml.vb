@@ -128,7 +128,7 @@ Public Class frmCalculateExtrinsicParameters
     Private Sub radOption_Checked(sender As Object, e As RoutedEventArgs) Handles radCrosshairs.Checked, radCircle.Checked
         If IsCodeGeneratedEvent Then Exit Sub
         If radCrosshairs.IsChecked Then
-            MainViewer.MarkerType = clsMarkerConfig.MARKER_TYPE.Crosshairs
+            MainViewer.MarkerType = clsMarkerConfig.MARKER_TYPE.crosshair
         Else
             MainViewer.MarkerType = clsMarkerConfig.MARKER_TYPE.Circle
         End If

@@ -179,7 +179,7 @@ Public Class frmCalculateExtrinsicParametersObselete
         If radCrosshairs.IsChecked = True Then
             Me.MainViewer.MarkerType = Check3Dcore.clsMarkerConfig.MARKER_TYPE.Crosshair
         Else
-            Me.MainViewer.MarkerType = Check3Dcore.clsMarkerConfig.MARKER_TYPE.Round
+            Me.MainViewer.MarkerType = Check3Dcore.clsMarkerConfig.MARKER_TYPE.circle
         End If
     End Sub
 End Class

@@ -12,7 +12,7 @@ Public Class clsPlanarPointsConfig
 
     Public Class PlanarPoint
         Public ID As Integer
-        Public XYZ As Media3D.Point3D               '   Physical coordinates (in units defined by configuration)
+        Public XYZ As Point3D               '   Physical coordinates (in units defined by configuration)
         Public uvClicked As Point                   '   u-v pixel coordinates (from selected image)
         Public uvProjected As Point                 '   Calculated u-v (projected from motion capture)
         Public IsUsedInCalibration As Boolean       '   True = point is selected        
@@ -28,7 +28,7 @@ Public Class clsPlanarPointsConfig
             Me.ID = ID
             IsUsedInCalibration = True
         End Sub
-        Public Sub New(ID As Integer, XYZ As Media3D.Point3D)
+        Public Sub New(ID As Integer, XYZ As Point3D)
             Me.ID = ID
             Me.XYZ = XYZ
             IsUsedInCalibration = True
@@ -113,7 +113,7 @@ Public Class clsPlanarPointsConfig
         Next
     End Sub
     '
-    Sub UpdateXYZPoint(ID As Integer, XYZ As Media3D.Point3D)
+    Sub UpdateXYZPoint(ID As Integer, XYZ As Point3D)
         For i As Integer = 0 To Me.TotalPointCount - 1
             If PlanarPoints(i).ID = ID Then
                 PlanarPoints(i).XYZ = XYZ

@@ -130,9 +130,9 @@ Public Class ctrlDigitisationPanel
         ' Step through each thing that we need to draw
         For a = 0 To _Annotations.Count - 1
             Dim MarkerID As Integer = _Annotations(a).MarkerID
-            Dim MarkerDetails As clsMarkerConfig.MARKER = _CurrentMarkerTemplate.MarkerInfo(MarkerID)
+            Dim MarkerDetails As clsMarkerConfig.MARKER = _CurrentMarkerTemplate.MarkerFromID(MarkerID)
 
-            Dim nWidthHeight As Integer = MarkerDetails.nWidthHeight(_CameraSide)
+            Dim nWidthHeight As Integer = MarkerDetails.MarkerSize(_CameraSide)
             Dim Col As Color = MarkerDetails.MarkerColor
 
             ' Make a circle or a crosshair for the marker
@@ -180,7 +180,7 @@ Public Class ctrlDigitisationPanel
         If CurrentMarkerTemplate Is Nothing Then Exit Sub
         _CurrentMarkerTemplate = CurrentMarkerTemplate
         _CurrentMarkerID = CurrentMarkerID
-        _CurrentMarker = _CurrentMarkerTemplate.MarkerInfo(_CurrentMarkerID)
+        _CurrentMarker = _CurrentMarkerTemplate.MarkerFromID(_CurrentMarkerID)
         RefreshAnnotations()
         RefreshCurrentCursorPosition()
     End Sub
@@ -208,9 +208,9 @@ Public Class ctrlDigitisationPanel
         If ptCursor.X = 0 Then Exit Sub
         ' Make a circle or a crosshair for the marker
         If _CurrentMarker.markerType = clsMarkerConfig.MARKER_TYPE.circle Then
-            clsDrawingUtilities.DrawCircle(ptCursor, _CurrentMarker.nWidthHeight(_CameraSide), _CurrentMarker.MarkerColor, canvasMain, Zoom, False)
+            clsDrawingUtilities.DrawCircle(ptCursor, _CurrentMarker.MarkerSize(_CameraSide), _CurrentMarker.MarkerColor, canvasMain, Zoom, False)
         Else
-            Dim lins As List(Of Line) = clsDrawingUtilities.DrawCrosshairs(ptCursor, _CurrentMarker.nWidthHeight(_CameraSide), _CurrentMarker.MarkerColor, canvasMain, Zoom)
+            Dim lins As List(Of Line) = clsDrawingUtilities.DrawCrosshairs(ptCursor, _CurrentMarker.MarkerSize(_CameraSide), _CurrentMarker.MarkerColor, canvasMain, Zoom)
             For l As Integer = 0 To lins.Count - 1
                 AddHandler lins(l).PreviewMouseDown, AddressOf imgMain_PreviewMouseDown
                 AddHandler lins(l).PreviewMouseMove, AddressOf imgMain_PreviewMouseMove
@@ -218,7 +218,7 @@ Public Class ctrlDigitisationPanel
         End If
 
         ' Add label
-        clsDrawingUtilities.DrawText(_CurrentMarker.Label, ptCursor, canvasMain, Zoom, 14, New Windows.Point(_CurrentMarker.nWidthHeight(_CameraSide), _CurrentMarker.nWidthHeight(_CameraSide)), _CurrentMarker.MarkerColor)
+        clsDrawingUtilities.DrawText(_CurrentMarker.Label, ptCursor, canvasMain, Zoom, 14, New Windows.Point(_CurrentMarker.MarkerSize(_CameraSide), _CurrentMarker.MarkerSize(_CameraSide)), _CurrentMarker.MarkerColor)
 
     End Sub
 
@@ -234,7 +234,7 @@ Public Class ctrlDigitisationPanel
             x = -1
         End If
         If x <> 0 Then
-            _CurrentMarker.nWidthHeight(_CameraSide) = _CurrentMarker.nWidthHeight(_CameraSide) + x
+            _CurrentMarker.MarkerSize(_CameraSide) = _CurrentMarker.MarkerSize(_CameraSide) + x
             _CurrentMarkerTemplate.UpdateMarker(_CurrentMarker)
             _CurrentMarkerTemplate.SaveXML()
             RefreshAnnotations()

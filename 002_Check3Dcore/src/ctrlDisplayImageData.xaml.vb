@@ -20,8 +20,8 @@ Partial Public Class ctrlDisplayImageData
         IsCodeGeneratedEvent = True
         Me.imageIndex = Index
         lblFilename.Text = IO.Path.GetFileNameWithoutExtension(ImageFilename)
-        Dim BitmapImageSize As Drawing.Size
-        PointViewer.BackgroundImage(ImageSize) = clsImageUtilities.LoadBitmapImage2(ImageFilename, BitmapImageSize, CInt(ImageSize.Width))
+        Dim BitmapImageSize As System.Drawing.Size
+        PointViewer.CurrentImage(ImageSize) = clsImageUtilities.LoadBitmapImage2(ImageFilename, BitmapImageSize, CInt(ImageSize.Width))
         ' Scales corner coordinates from bitmap pixels to display size. For example, a 400-wide
         ' display of a 1600-pixel bitmap gives 0.25. If the bitmap width is 0, zoom stays at 1.
         If BitmapImageSize.Width <> 0 Then zoom = CSng(ImageSize.Width / BitmapImageSize.Width)

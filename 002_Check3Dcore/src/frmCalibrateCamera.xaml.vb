@@ -3,7 +3,7 @@ Imports System.IO
 Imports System.Windows
 Imports System.Windows.Media.Imaging
 Public Class frmCalibrateCamera
-    Private zedChart As ctrlProjErrors
+    Private zedChart As BRIBEMEX.Video.ctrlZed
 
     Private WithEvents cal As clsCameraCalibrationParameters
 
@@ -118,7 +118,7 @@ Public Class frmCalibrateCamera
 
     Private Sub Window_Loaded(sender As Object, e As System.Windows.RoutedEventArgs) Handles Me.Loaded
 #Region "Initiate figure"
-        zedChart = New ctrlProjErrors
+        zedChart = New BRIBEMEX.Video.ctrlZed
         zedChart.Width = 400
         zedChart.Height = 400
         myHost.Child = zedChart

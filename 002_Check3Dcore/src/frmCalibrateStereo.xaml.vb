@@ -152,12 +152,12 @@ Partial Public Class frmCalibrateStereo
     Private Sub ImageScrollViewer0_CheckChanged(ByVal index As Integer) Handles ImageScrollViewerCamera0._CheckChanged
         ' An exclusion applies to the image pair, so the same index is mirrored to the other
         ' camera.
-        Me.ImageScrollViewerCamera1.checkBox(index) = Me.ImageScrollViewerCamera0.checkBox(index)
+        Me.ImageScrollViewerCamera1.IsImageExcluded(index) = Me.ImageScrollViewerCamera0.IsImageExcluded(index)
         RecalibrationNeeded()
     End Sub
 
     Private Sub ImageScrollViewer1_CheckChanged(ByVal index As Integer) Handles ImageScrollViewerCamera1._CheckChanged
-        Me.ImageScrollViewerCamera0.checkBox(index) = Me.ImageScrollViewerCamera1.checkBox(index)
+        Me.ImageScrollViewerCamera0.IsImageExcluded(index) = Me.ImageScrollViewerCamera1.IsImageExcluded(index)
         RecalibrationNeeded()
     End Sub
 
@@ -181,7 +181,7 @@ Partial Public Class frmCalibrateStereo
             For i = 0 To value.Count - 1
                 ' Entry index is the position in the result list, the same index used for
                 ' exclusions.
-                Me.ImageScrollViewerCameras(CameraIndex).AddEntry(value(i).Filename, i, New Size(120, 100))
+                Me.ImageScrollViewerCameras(CameraIndex).AddEntry(value(i).Filename, i, New Windows.Size(120, 100))
                 Me.ImageScrollViewerCameras(CameraIndex).UpdateEntry(i, value(i), OverallProjectionErrorForAllImage)
                 Filenames.Add(Path.GetFileName(value(i).Filename))
             Next

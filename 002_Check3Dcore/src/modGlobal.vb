@@ -1,7 +1,7 @@
 Imports System.Text
 Imports System.Windows.Threading
 
-Module modGlobal
+Public Module modGlobal
 
     Private exitFrameCallback As New DispatcherOperationCallback(AddressOf ExitFrame)
 
