@@ -57,6 +57,7 @@ Class MainWindow
         Console.WriteLine(stp.ElapsedMilliseconds)
         chkAutoAdvanceMarker.IsChecked = Check3Dcore.clsSettings.mySettings.IsAdvanceMarker
         chkShowMarkerName.IsChecked = Check3Dcore.clsSettings.mySettings.IsShowMarkers
+        chkIncludeUVdata.IsChecked = Check3Dcore.clsSettings.mySettings.IsIncludeUVdata
         ' Must come after every check box assignment above, or those assignments would fire the
         ' handlers as if the user had clicked.
         IsCodeGeneratedEvent = False

@@ -149,6 +149,8 @@ Public Class ctrlDigitisationPanel
                 Next
             End If
 
+            ' The name is drawn only when the settings ask for it.
+            If Not clsSettings.mySettings.IsShowMarkers Then Continue For
             ' Add label
             Dim strLabel As String = MarkerDetails.Label
             clsDrawingUtilities.DrawText(strLabel, _Annotations(a).ptPixels, canvasMain, Zoom, 10, New Windows.Point(nWidthHeight, nWidthHeight), Col)
