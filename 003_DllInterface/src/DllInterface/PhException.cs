@@ -121,6 +121,7 @@ namespace DllInterface
         {
             if (isError(res))
             {
+                throw new PhException(res);
             }
         }
     } // class PhException
