@@ -43,7 +43,7 @@ Public Class clsVideoReader
                                                False, _
                                                TypeReader, _
                                                ffms2_location, _
-                                               MainFrm.SilentMode, _
+                                               False, _
                                                ForceDirectShow)
 
 
