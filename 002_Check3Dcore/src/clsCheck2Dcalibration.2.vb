@@ -5,13 +5,11 @@ Public Enum CameraEngineType
     DLT2DTSAII
     Other
 End Enum
-Public Class clsCheck2Dcalibration 'BACKEND
+Partial Public Class clsCheck2Dcalibration 'BACKEND
     Implements ICloneable
     Public Property Version As Single = 1.3#
-    Public Description As String
     Public EngineType As CameraEngineType
     Public EngineFilename As String 'e.g. DLT.xml
-    Public CameraCalibration As clsCameraCalibrationParameters 'e.g. If Another14Point non-existent
     Public Characteristics As clsCharacteristics 'e.g CMOS sensor, etc.
     Public CalTangent As clsCalTangent
     Public ID As clsID
@@ -50,4 +48,59 @@ Public Class clsCheck2Dcalibration 'BACKEND
         Return Nothing
     End Function
 
+End Class
+
+Public Class clsCharacteristics
+End Class
+
+Public Class clsCalTangent
+End Class
+
+Public Class clsXYZcamera
+End Class
+
+Public Class clsID
+    Public ID0 As clsPersonID
+    Public ID1 As clsPersonID
+
+    Public Sub New()
+
+    End Sub
+
+    Public Sub New(Id0 As String, Id1 As String)
+        Me.ID0 = New clsPersonID(Id0)
+        Me.ID1 = New clsPersonID(Id1)
+    End Sub
+End Class
+
+Public Class clsPersonID
+    Public Name As String
+
+    Public Sub New()
+
+    End Sub
+
+    Public Sub New(Name As String)
+        Me.Name = Name
+    End Sub
+
+    Public Function ClonePerson() As String
+        Return Name
+    End Function
+End Class
+
+Public Class clsDistortions
+    Public k1 As Double
+    Public k2 As Double
+    Public k3 As Double
+
+    Public Sub New()
+
+    End Sub
+
+    Public Sub New(k1 As Double, k2 As Double, k3 As Double)
+        Me.k1 = k1
+        Me.k2 = k2
+        Me.k3 = k3
+    End Sub
 End Class

@@ -3,7 +3,7 @@ Imports System.Windows.Media.Media3D
 Imports System.Xml.Serialization
 Imports Emgu.CV
 
-Public Class clsCheck2Dcalibration
+Partial Public Class clsCheck2Dcalibration
     Public Const Ext As String = "ck2d" 'extension to be used for serialization
     Public CameraCalibration As clsCameraCalibrationParameters
     Public Description As String

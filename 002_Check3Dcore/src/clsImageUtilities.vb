@@ -93,7 +93,7 @@ Public Class clsImageUtilities
         Return bm
     End Function
 
-    Public Shared Function LoadBitmapImage2(ByVal sPhotoFilename As String, ByRef szImage As Drawing.Size, Optional ByVal DecodePixelWidth As Integer = 0) As BitmapImage
+    Public Shared Function LoadBitmapImage2(ByVal sPhotoFilename As String, ByRef szImage As System.Drawing.Size, Optional ByVal DecodePixelWidth As Integer = 0) As BitmapImage
 
         If File.Exists(sPhotoFilename) Then
             Dim szNew As New System.Drawing.Size
@@ -129,7 +129,7 @@ Public Class clsImageUtilities
             If bmpLocal Is Nothing Then Return Nothing
             ' This handle is deleted below once WPF has its own copy of the pixels.
             Dim hBitmap As IntPtr = bmpLocal.GetHbitmap()
-            Dim sizeOptions As System.Windows.Interop.BitmapSizeOptions = BitmapSizeOptions.FromEmptyOptions()
+            Dim sizeOptions As BitmapSizeOptions = BitmapSizeOptions.FromEmptyOptions()
             bsLocal = System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(hBitmap, IntPtr.Zero, Int32Rect.Empty, sizeOptions)
             ' Freezing makes the source read-only and usable from other threads.
             bsLocal.Freeze()

@@ -9,7 +9,7 @@ Public Class clsTestFunctions
     Shared Sub ExtractCheckerboard(ByVal SquareCount As Integer)
         ' Inner corners are one fewer than squares per side, so 8 squares give a 7 x 7 grid. The
         ' board is taken to be square.
-        Dim Size As New Size(SquareCount - 1, SquareCount - 1)
+        Dim Size As New Drawing.Size(SquareCount - 1, SquareCount - 1)
         Dim bmp As Bitmap
         Dim corners() As PointF
         Dim Source As Emgu.CV.Image(Of Emgu.CV.Structure.Bgr, Byte)
