@@ -538,6 +538,8 @@ Partial Public Class clsCameraCalibrationParameters
     ''' Default property, so an instance indexed by image number returns the board normal from the
     ''' optimum model.
     ''' </summary>
+    ' Indexers are never serialized; XmlIgnore keeps Mono's serializer from loading their WPF type.
+    <XmlIgnore>
     Default Public ReadOnly Property PlaneNormal(ImageIndex As Integer) As System.Windows.Media.Media3D.Point3D
         Get
 
@@ -572,6 +574,8 @@ Partial Public Class clsCameraCalibrationParameters
     End Property
 
 
+    ' Indexers are never serialized; XmlIgnore keeps Mono's serializer from loading their WPF type.
+    <XmlIgnore>
     Public ReadOnly Property MatTransform3D(ImageIndex As Integer) As System.Windows.Media.Media3D.MatrixTransform3D
         Get
 
