@@ -582,9 +582,10 @@ Partial Public Class clsCameraCalibrationParameters
             Dim GridOriginInCameraCoordSys As Matrix(Of Double)  '[0,0,0] corner of checkerboard in camera reference frame
 
             Dim XXOrigin As New Matrix(Of Double)(3, 1)
-            ' Both board x and y are set to (NoSquares - 2) * NoSquares / 2, with z = 0. For
-            ' example, with NoSquares = 8, the point is (24, 24, 0).
-            XXOrigin(0, 0) = (NoSquares - 2) * NoSquares / 2
+            ' Both board x and y are set to (NoSquares - 2) * SquareSize / 2, with z = 0, the
+            ' centre of the inner corners. For example, with NoSquares = 8 and SquareSize = 30,
+            ' the point is (90, 90, 0).
+            XXOrigin(0, 0) = (NoSquares - 2) * SquareSize / 2
             XXOrigin(1, 0) = XXOrigin(0, 0)
             GridOriginInCameraCoordSys = BoardCoordinatesInWorldReferenceFrame(ImageIndex, XXOrigin)
 

@@ -144,11 +144,11 @@ Public Class clsCornerFinder
                 ' The patch reaches wintx + 2 pixels past the rounded centre so two one-pixel
                 ' borders can be cropped later while leaving 2*wintx+1 samples; near an image edge
                 ' it is slid inward at the same size.
-                If (p11 - wintx - 2 < 0) Or (p11 + wintx + 1 > x1maxmin) Then
+                If (p11 - wintx - 2 < 0) Or (p11 + wintx + 2 > x1maxmin) Then
                     If (p11 - wintx - 2 < 0) Then
                         winxminf = 0
                         winxmaxf = 2 * wintx + 4
-                    ElseIf (p11 + wintx + 1) > x1maxmin Then
+                    ElseIf (p11 + wintx + 2) > x1maxmin Then
                         winxmaxf = x1maxmin
                         winxminf = x1maxmin - 2 * wintx - 4
                     End If
@@ -157,11 +157,11 @@ Public Class clsCornerFinder
                     winxmaxf = p11 + wintx + 2
                 End If
 
-                If (p22 - wintx - 2 < 0) Or (p22 + wintx + 1 > x2maxmin) Then
+                If (p22 - wintx - 2 < 0) Or (p22 + wintx + 2 > x2maxmin) Then
                     If (p22 - wintx - 2 < 0) Then
                         winyminf = 0
                         winymaxf = 2 * wintx + 4
-                    ElseIf (p22 + wintx + 1) > x2maxmin Then
+                    ElseIf (p22 + wintx + 2) > x2maxmin Then
                         winymaxf = x2maxmin
                         winyminf = x2maxmin - 2 * wintx - 4
                     End If

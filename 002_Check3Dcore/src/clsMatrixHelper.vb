@@ -42,7 +42,8 @@ Public Class clsMatrixHelper
         ' Invert the matrix
 
         Dim RMatrix As Emgu.CV.Matrix(Of Double) = ExtParams.RotationVector.RotationMatrix
-        Dim TMatrix As Emgu.CV.Matrix(Of Double) = ExtParams.TranslationVector
+        ' A copy (times 1), so the negation below leaves the caller's translation unchanged.
+        Dim TMatrix As Emgu.CV.Matrix(Of Double) = ExtParams.TranslationVector.Mul(1.0)
 
         ' Invert the Rotation Matrix
         Dim InvRMatrix As New Emgu.CV.Matrix(Of Double)(3, 3)
