@@ -11,7 +11,7 @@ Public Class ctrlMarkerConfigLibrary
     Dim MainWindow As Window
     Dim Mode As clsMode.MODE
     ''' <summary>
-    ''' Item i of cboTemplates shows MarkerConfigs(i).
+    ''' Item i of lstTemplates shows MarkerConfigs(i).
     ''' </summary>
     Dim MarkerConfigs As New List(Of clsMarkerConfig)
 
@@ -36,23 +36,23 @@ Public Class ctrlMarkerConfigLibrary
     ''' </summary>
     Private Sub LoadTemplates(ByVal UniqueID As String)
         MarkerConfigs.Clear()
-        cboTemplates.Items.Clear()
+        lstTemplates.Items.Clear()
         For Each f As String In clsMarkerConfig.MarkerFiles
             Dim MarkerConfig As clsMarkerConfig = clsMarkerConfig.LoadXML(f)
             If MarkerConfig Is Nothing Then Continue For
             MarkerConfigs.Add(MarkerConfig)
-            cboTemplates.Items.Add(MarkerConfig.MarkerConfigSummary & " (" & MarkerConfig.UniqueID & ")")
+            lstTemplates.Items.Add(MarkerConfig.MarkerConfigSummary & " (" & MarkerConfig.UniqueID & ")")
         Next
 
         Dim Index As Integer = MarkerConfigs.FindIndex(Function(m) m.UniqueID = UniqueID)
         If Index < 0 AndAlso MarkerConfigs.Count > 0 Then Index = 0
-        cboTemplates.SelectedIndex = Index
+        lstTemplates.SelectedIndex = Index
     End Sub
 
     Public ReadOnly Property CurrentMarkerConfig As clsMarkerConfig
         Get
-            If cboTemplates.SelectedIndex < 0 Then Return Nothing
-            Return MarkerConfigs(cboTemplates.SelectedIndex)
+            If lstTemplates.SelectedIndex < 0 Then Return Nothing
+            Return MarkerConfigs(lstTemplates.SelectedIndex)
         End Get
     End Property
 
@@ -67,7 +67,7 @@ Public Class ctrlMarkerConfigLibrary
         End Get
         Set(ByVal value As String)
             Dim Index As Integer = MarkerConfigs.FindIndex(Function(m) m.UniqueID = value)
-            If Index >= 0 Then cboTemplates.SelectedIndex = Index
+            If Index >= 0 Then lstTemplates.SelectedIndex = Index
         End Set
     End Property
 
@@ -87,7 +87,7 @@ Public Class ctrlMarkerConfigLibrary
         MarkerList.ChangeMarkerIndex(Change)
     End Sub
 
-    Private Sub cboTemplates_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs) Handles cboTemplates.SelectionChanged
+    Private Sub lstTemplates_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs) Handles lstTemplates.SelectionChanged
         ' PopulateMe checks the first marker, which raises _MarkerChanged through the list; a
         ' template without markers checks none, so it is raised here.
         MarkerList.PopulateMe(CurrentMarkerConfig)
