@@ -1,4 +1,4 @@
-// Stands in for Emgu CV's CameraCalibration: chessboard detection, calibration, projection and pose,
+// Stands in for Emgu CV's CameraCalibration: chessboard detection, calibration (one camera and stereo), projection and pose,
 // handed on to OpenCV through the shim.
 using System.Drawing;
 using Emgu.CV.CvEnum;
@@ -49,6 +49,40 @@ namespace Emgu.CV
                     extrinsicParams[v].TranslationVector[i, 0] = tvecs[3 * v + i];
                 }
             }
+            return rms;
+        }
+
+        /// <summary>Fits the pose of camera 2 relative to camera 1 from the same boards seen by both (a point X in camera 1's
+        /// frame is R·X + T in camera 2's) and, unless flags hold FIX_INTRINSIC, refines both cameras' intrinsics in place;
+        /// returns the RMS reprojection error in pixels over both cameras.</summary>
+        public static double StereoCalibrate(MCvPoint3D32f[][] objectPoints, PointF[][] imagePoints1, PointF[][] imagePoints2,
+                                             IntrinsicCameraParameters intrinsicParam1, IntrinsicCameraParameters intrinsicParam2,
+                                             Size imageSize, CALIB_TYPE flags, MCvTermCriteria termCrit,
+                                             out ExtrinsicCameraParameters extrinsicParams)
+        {
+            int views = objectPoints.Length, total = 0;
+            var counts = new int[views];
+            for (int v = 0; v < views; v++) { counts[v] = objectPoints[v].Length; total += counts[v]; }
+            float[] obj = new float[total * 3], img1 = new float[total * 2], img2 = new float[total * 2];
+            for (int v = 0, at = 0; v < views; at += counts[v], v++)
+            {
+                Flat(objectPoints[v]).CopyTo(obj, at * 3);
+                Flat(imagePoints1[v]).CopyTo(img1, at * 2);
+                Flat(imagePoints2[v]).CopyTo(img2, at * 2);
+            }
+            double[] K1 = intrinsicParam1.IntrinsicMatrix.Flat(), dist1 = intrinsicParam1.DistortionCoeffs.Flat();
+            double[] K2 = intrinsicParam2.IntrinsicMatrix.Flat(), dist2 = intrinsicParam2.DistortionCoeffs.Flat();
+            double[] r = new double[3], t = new double[3];
+            double rms;
+            Native.Check(Native.ecv_stereo_calibrate(views, counts, obj, img1, img2, imageSize.Width, imageSize.Height, K1, dist1, K2, dist2,
+                                                     (int)flags, termCrit.max_iter, termCrit.epsilon, r, t, out rms));
+            intrinsicParam1.IntrinsicMatrix.SetFlat(K1);
+            intrinsicParam1.DistortionCoeffs.SetFlat(dist1);
+            intrinsicParam2.IntrinsicMatrix.SetFlat(K2);
+            intrinsicParam2.DistortionCoeffs.SetFlat(dist2);
+            extrinsicParams = new ExtrinsicCameraParameters();
+            extrinsicParams.RotationVector.SetFlat(r);
+            extrinsicParams.TranslationVector.SetFlat(t);
             return rms;
         }
 

@@ -14,6 +14,6 @@ namespace Emgu.CV.CvEnum
     public enum CALIB_TYPE
     {
         DEFAULT = 0, USE_INTRINSIC_GUESS = 1, FIX_PRINCIPAL_POINT = 4, ZERO_TANGENT_DIST = 8,
-        FIX_K1 = 32, FIX_K2 = 64, FIX_K3 = 128
+        FIX_K1 = 32, FIX_K2 = 64, FIX_K3 = 128, FIX_INTRINSIC = 256
     }
 }

@@ -58,6 +58,26 @@ int ecv_calibrate(int views, const int* counts, const float* obj, const float* i
     )
 }
 
+int ecv_stereo_calibrate(int views, const int* counts, const float* obj, const float* img1, const float* img2, int w, int h,
+                         double* K1, double* dist1, double* K2, double* dist2, int flags, int maxIter, double eps,
+                         double* rvec, double* tvec, double* rms) {
+    GUARD(
+        std::vector<std::vector<Point3f>> o(views);
+        std::vector<std::vector<Point2f>> p1(views), p2(views);
+        for (int v = 0, at = 0; v < views; at += counts[v], v++) {
+            o[v] = obj3(counts[v], obj + 3 * at);
+            p1[v] = pts2(counts[v], img1 + 2 * at);
+            p2[v] = pts2(counts[v], img2 + 2 * at);
+        }
+        Mat k1(3, 3, CV_64F, K1), d1(5, 1, CV_64F, dist1), k2(3, 3, CV_64F, K2), d2(5, 1, CV_64F, dist2);
+        Mat R, T, E, F, r(3, 1, CV_64F, rvec);
+        *rms = stereoCalibrate(o, p1, p2, k1, d1, k2, d2, Size(w, h), R, T, E, F, flags,
+                               TermCriteria(TermCriteria::COUNT + TermCriteria::EPS, maxIter, eps));
+        Rodrigues(R, r);
+        for (int i = 0; i < 3; i++) tvec[i] = T.at<double>(i);
+    )
+}
+
 int ecv_project(int n, const float* obj, const double* rvec, const double* tvec, const double* K, const double* dist, float* out) {
     GUARD(
         std::vector<Point2f> p;
