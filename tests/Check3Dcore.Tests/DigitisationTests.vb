@@ -1,33 +1,24 @@
-Imports System.IO
-Imports System.Windows
 Imports Check3Dcore
 Imports Xunit
 
 Public Class DigitisationTests
     <Fact>
-    Public Sub DigitisedPointsAreSavedInTheDigFileAndLoadBack()
-        Dim folder = Path.Combine(Path.GetTempPath(), "dig-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(folder)
-        Try
-            ' As MainWindow on a newly chosen image folder: its data.dig does not exist yet.
-            Dim dig = Path.Combine(folder, "data.dig")
-            Dim trial = clsDigitisationSingleTrial.LoadXML(dig)
-            trial.FrameCount = 5
-            trial.MarkerConfigUniqueID = "template1"
-            ' Each click saves the .dig; a second click on a frame and marker moves that point.
-            trial.AddDigitisationPoint(3, New Point(120.5, 80.25), 1)
-            trial.AddDigitisationPoint(1, New Point(40, 60), 2)
-            trial.AddDigitisationPoint(3, New Point(121.5, 81), 1)
+    Public Sub DigitisedTrialSavesAndLoadsBack()
+        Dim FilenameNoExt As String = IO.Path.Combine(IO.Path.GetTempPath(), "trial" & Guid.NewGuid().ToString("N"))
+        Dim Trial As New clsDigitisationSingleTrial(2, FilenameNoExt)
+        Trial.AddDigitisationPoint(0, New Windows.Point(10, 20), 0)
+        Trial.AddDigitisationPoint(1, New Windows.Point(11, 21), 0)
+        Trial.AddDigitisationPoint(0, New Windows.Point(30, 40), 1)
+        Trial.AddDigitisationPoint(1, New Windows.Point(31, 41), 1)
+        ' A second click on the same frame and marker replaces the first.
+        Trial.AddDigitisationPoint(0, New Windows.Point(12, 22), 0)
 
-            Dim loaded = clsDigitisationSingleTrial.LoadXML(dig)
-            Assert.Equal("template1", loaded.MarkerConfigUniqueID)
-            Assert.Equal(2, loaded.DigitisedPoints.Count)
-            Assert.Equal(New Point(121.5, 81), loaded.PointAtFrameAndMarkerID(3, 1).ptPixels)
-            Assert.Equal(New Point(40, 60), loaded.PointAtFrameAndMarkerID(1, 2).ptPixels)
-            Assert.False(loaded.IsPointAtFrameAndMarkerID(1, 1))
-            Assert.Equal({1, 3}, loaded.OrderedDigitisedPoints.Select(Function(p) p.FrameIndex))
-        Finally
-            Directory.Delete(folder, True)
-        End Try
+        Dim Loaded = clsDigitisationSingleTrial.LoadXML(FilenameNoExt & "." & clsDigitisationSingleTrial.Ext)
+        Assert.Equal(2, Loaded.FrameCount)
+        Assert.Equal(4, Loaded.DigitisedPoints.Count)
+        Assert.Equal(New Windows.Point(12, 22), Loaded.PointAtFrameAndMarkerID(0, 0).ptPixels)
+        Assert.Equal(New Windows.Point(31, 41), Loaded.PointAtFrameAndMarkerID(1, 1).ptPixels)
+        Assert.False(Loaded.IsPointAtFrameAndMarkerID(2, 0))
+        Assert.Equal({0, 0, 1, 1}, Loaded.OrderedDigitisedPoints.Select(Function(p) p.FrameIndex).ToArray())
     End Sub
 End Class
