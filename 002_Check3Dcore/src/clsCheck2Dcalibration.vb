@@ -100,6 +100,41 @@ Partial Public Class clsCheck2Dcalibration
         Return PrjList
     End Function
 
+    Public Function Recon3Dto2D(ByVal PointXY As System.Drawing.PointF, ByVal z As Single) As System.Windows.Point
+        Return Recon3Dto2D({New Emgu.CV.Structure.MCvPoint3D32f(PointXY.X, PointXY.Y, z)})(0)
+    End Function
+
+    ''' <summary>
+    ''' Keeps the config and finds the camera's pose to its plane from the points used in
+    ''' calibration, with the optimum model's intrinsics, then the RMS errors of those points.
+    ''' False, with the previous pose kept, when OpenCV finds no pose (fewer than four points).
+    ''' </summary>
+    Public Function CalculateExtrinsics(ByVal PlanarPointsConfig As clsPlanarPointsConfig) As Boolean
+        Me.PlanarPointsConfig = PlanarPointsConfig
+
+        Dim XYZ As New List(Of Emgu.CV.Structure.MCvPoint3D32f)
+        Dim uv As New List(Of System.Windows.Point)
+        Dim uvF As New List(Of System.Drawing.PointF)
+        For i As Integer = 0 To PlanarPointsConfig.TotalPointCount - 1
+            Dim pp As clsPlanarPointsConfig.PlanarPoint = PlanarPointsConfig.PlanarPoints(i)
+            If pp.IsUsedInCalibration Then
+                XYZ.Add(New Emgu.CV.Structure.MCvPoint3D32f(pp.XYZ.X, pp.XYZ.Y, pp.XYZ.Z))
+                uv.Add(pp.uvClicked)
+                uvF.Add(New System.Drawing.PointF(pp.uvClicked.X, pp.uvClicked.Y))
+            End If
+        Next
+
+        Try
+            ExtrinsicCameraParameters = clsCameraCalibrationParameters.GetExtrinsicParams(XYZ.ToArray, uvF.ToArray, OptimumModel.IntrinsicParams)
+        Catch ex As Exception
+            Return False
+        End Try
+
+        CalcRMSerror_ExtrCalcInMetric(XYZ, uv)
+        CalcRMSerror_InPixels(XYZ, uv)
+        Return True
+    End Function
+
     Public Function Recon2DtoPlane(ByVal uv As Windows.Point, ByVal Model As clsCameraCalibrationParameters.CAMERA_MODEL, ByVal _ExtrinsicCameraParameters As Emgu.CV.ExtrinsicCameraParameters) As System.Windows.Point
         ' The result holds one point per input point, so a single input gives one output. (0, 0)
         ' is returned only if the count differs.
