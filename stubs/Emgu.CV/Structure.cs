@@ -20,15 +20,7 @@ namespace Emgu.CV.Structure
         public Bgr(double blue, double green, double red) { Blue = blue; Green = green; Red = red; }
     }
 
-    public struct Rgb
-    {
-        public double Red, Green, Blue;
-        public Rgb(double red, double green, double blue) { Red = red; Green = green; Blue = blue; }
-    }
+    public struct Rgb { }
 
-    public struct Gray
-    {
-        public double Intensity;
-        public Gray(double intensity) { Intensity = intensity; }
-    }
+    public struct Gray { }
 }
