@@ -81,12 +81,8 @@ Public Class clsAccuracyCheckerboard
             For i As Integer = 0 To 1
                 Dim pts() As Drawing.PointF = Extraction(i).ExtractedCorners(k)
                 Dim prj() As Drawing.PointF = CameraCalibration.ProjectPoints(XYZ, Pose(i), StereoCalib.IntrinsicParams(i))
-                Dim errs As New List(Of Point)
-                Dim sum As Double = 0
-                For j As Integer = 0 To pts.Length - 1
-                    errs.Add(New Point(prj(j).X - pts(j).X, prj(j).Y - pts(j).Y))
-                    sum += errs(j).X ^ 2 + errs(j).Y ^ 2
-                Next
+                Dim sum As Double
+                Dim errs As List(Of Point) = clsStereoCalibration.ProjectionErrors(prj, pts, sum)
                 Dim rms As Single = CSng(Math.Sqrt(sum / pts.Length))
                 sumErrors += rms
                 countErrors += 1

@@ -153,12 +153,8 @@ Public Class clsStereoCalibration
                 Else
                     Dim obj() As MCvPoint3D32f = objectPoints(used.IndexOf(k))
                     Dim prj() As Drawing.PointF = CameraCalibration.ProjectPoints(obj, CameraCalibration.FindExtrinsicCameraParams2(obj, pts, IntrinsicParams(i)), IntrinsicParams(i))
-                    Dim errs As New List(Of Point)
-                    Dim sum As Double = 0
-                    For j As Integer = 0 To pts.Length - 1
-                        errs.Add(New Point(prj(j).X - pts(j).X, prj(j).Y - pts(j).Y))
-                        sum += errs(j).X ^ 2 + errs(j).Y ^ 2
-                    Next
+                    Dim sum As Double
+                    Dim errs As List(Of Point) = ProjectionErrors(prj, pts, sum)
                     total += sum
                     count += pts.Length
                     calResults(i).Add(New clsImageData(Files(i)(k), CSng(Math.Sqrt(sum / pts.Length)), False, errs, True, corners, code))
@@ -168,6 +164,19 @@ Public Class clsStereoCalibration
         Next
 
     End Sub
+
+    ''' <summary>
+    ''' Each corner's projection less the corner found, with the sum of their squares.
+    ''' </summary>
+    Friend Shared Function ProjectionErrors(prj() As Drawing.PointF, pts() As Drawing.PointF, ByRef SumSq As Double) As List(Of Point)
+        Dim errs As New List(Of Point)
+        SumSq = 0
+        For j As Integer = 0 To pts.Length - 1
+            errs.Add(New Point(prj(j).X - pts(j).X, prj(j).Y - pts(j).Y))
+            SumSq += errs(j).X ^ 2 + errs(j).Y ^ 2
+        Next
+        Return errs
+    End Function
 
     ''' <summary>
     ''' The 3-D position, in camera 0's frame and the units of the board squares, of a point seen
