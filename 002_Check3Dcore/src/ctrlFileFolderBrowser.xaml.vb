@@ -141,7 +141,7 @@ Public Class ctrlFileFolderBrowser
                 Case IMAGE_MODE.Image
                     If Not Files Is Nothing Then Return Files.Count
                 Case IMAGE_MODE.Cine
-                    If Not _CineReader Is Nothing Then Return _CineReader.iFrameCount
+                    If Not _CineReader Is Nothing AndAlso _CineReader.sFilename <> "" Then Return _CineReader.iFrameCount
                 Case IMAGE_MODE.Video
                     If Not _VideoReader Is Nothing Then Return _VideoReader.TotalFrames
             End Select
@@ -155,7 +155,7 @@ Public Class ctrlFileFolderBrowser
                 Case IMAGE_MODE.Image
                     If Not Files Is Nothing Then Return Files.Count
                 Case IMAGE_MODE.Cine
-                    If Not _CineReader Is Nothing Then Return _CineReader.iFrameRate
+                    If Not _CineReader Is Nothing AndAlso _CineReader.sFilename <> "" Then Return _CineReader.iFrameRate
                 Case IMAGE_MODE.Video
                     If Not _VideoReader Is Nothing Then Return _VideoReader.FieldRate
             End Select
