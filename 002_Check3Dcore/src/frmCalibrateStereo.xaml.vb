@@ -13,6 +13,7 @@ Partial Public Class frmCalibrateStereo
     ''' <summary>
     ''' Stays True until the constructor finishes, so checkbox events raised while
     ''' InitializeComponent builds the window are ignored by chkDistortionParams_CheckedChanged.
+    ''' It is True again while CalibrationResultsForEachImage fills a viewer.
     ''' </summary>
     Private IsCodeGeneratedEvent As Boolean = True
     Private IsWizardMode As Boolean
@@ -150,6 +151,9 @@ Partial Public Class frmCalibrateStereo
     End Sub
 
     Private Sub ImageScrollViewer0_CheckChanged(ByVal index As Integer) Handles ImageScrollViewerCamera0._CheckChanged
+        ' Ticks set while the results are shown are not mirrored: both cameras get the same exclusions.
+        If IsCodeGeneratedEvent Then Exit Sub
+
         ' An exclusion applies to the image pair, so the same index is mirrored to the other
         ' camera.
         Me.ImageScrollViewerCamera1.IsImageExcluded(index) = Me.ImageScrollViewerCamera0.IsImageExcluded(index)
@@ -157,6 +161,8 @@ Partial Public Class frmCalibrateStereo
     End Sub
 
     Private Sub ImageScrollViewer1_CheckChanged(ByVal index As Integer) Handles ImageScrollViewerCamera1._CheckChanged
+        If IsCodeGeneratedEvent Then Exit Sub
+
         Me.ImageScrollViewerCamera0.IsImageExcluded(index) = Me.ImageScrollViewerCamera1.IsImageExcluded(index)
         RecalibrationNeeded()
     End Sub
@@ -178,6 +184,9 @@ Partial Public Class frmCalibrateStereo
 
             Dim Filenames = New List(Of String)
 
+            ' UpdateEntry can change the exclusion ticks. This flag stops the handlers from
+            ' mirroring them to the other camera's viewer, which may still be empty.
+            IsCodeGeneratedEvent = True
             For i = 0 To value.Count - 1
                 ' Entry index is the position in the result list, the same index used for
                 ' exclusions.
@@ -185,6 +194,7 @@ Partial Public Class frmCalibrateStereo
                 Me.ImageScrollViewerCameras(CameraIndex).UpdateEntry(i, value(i), OverallProjectionErrorForAllImage)
                 Filenames.Add(Path.GetFileName(value(i).Filename))
             Next
+            IsCodeGeneratedEvent = False
         End Set
     End Property
 
