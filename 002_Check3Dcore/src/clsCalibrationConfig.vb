@@ -39,8 +39,8 @@ Public Class clsCalibrationConfig
     End Enum
 
     ''' <summary>
-    ''' Private, so XmlSerializer neither writes nor reads it; an object from LoadXML keeps the
-    ''' default CalibrationSetup whatever mode was passed.
+    ''' Private, so XmlSerializer neither writes nor reads it; LoadXML sets it to the mode it was
+    ''' passed, so a loaded object saves back to the file of that mode.
     ''' </summary>
     Private _CurrentSetupMode As SetupMode
 
@@ -60,9 +60,9 @@ Public Class clsCalibrationConfig
     ''' </summary>
     Public Function SaveXML()
         Try
-            Dim fs As New IO.FileStream(Filename(_CurrentSetupMode), IO.FileMode.Create)
-            serialize.Serialize(fs, Me)
-            fs.Close()
+            Using fs As New IO.FileStream(Filename(_CurrentSetupMode), IO.FileMode.Create)
+                serialize.Serialize(fs, Me)
+            End Using
             Return True
         Catch ex As Exception
             MsgBox(ex.Message)
@@ -77,12 +77,13 @@ Public Class clsCalibrationConfig
     Public Shared Function LoadXML(ByVal CurrentMode As SetupMode) As clsCalibrationConfig
         Dim Config As New clsCalibrationConfig
         Try
-            Dim fs As New IO.FileStream(Filename(CurrentMode), IO.FileMode.Open)
-            Config = CType(serialize.Deserialize(fs), clsCalibrationConfig)
-            fs.Close()
+            Using fs As New IO.FileStream(Filename(CurrentMode), IO.FileMode.Open)
+                Config = CType(serialize.Deserialize(fs), clsCalibrationConfig)
+            End Using
         Catch ex As Exception
             'just use default object
         End Try
+        Config._CurrentSetupMode = CurrentMode
 
         Return Config
 

@@ -880,10 +880,10 @@ Partial Public Class clsCameraCalibrationParameters
 
         Try
             ' FileMode.Create replaces any existing file.
-            Dim FS As New FileStream(filename, FileMode.Create)
+            Using FS As New FileStream(filename, FileMode.Create)
 
-            serialize.Serialize(FS, Me)
-            FS.Close()
+                serialize.Serialize(FS, Me)
+            End Using
         Catch ex As Exception
             MsgBox(ex.Message)
             Return False
@@ -908,15 +908,15 @@ Partial Public Class clsCameraCalibrationParameters
         Dim cal As New clsCameraCalibrationParameters
 
         Try
-            Dim FS As New FileStream(filename, FileMode.Open)
-            Dim settings As New System.Xml.XmlReaderSettings()
-            ' DTDs are refused and no resolver is set, so the reader fetches no external entities.
-            settings.DtdProcessing = System.Xml.DtdProcessing.Prohibit
-            settings.XmlResolver = Nothing
-            Using reader As System.Xml.XmlReader = System.Xml.XmlReader.Create(FS, settings)
-                cal = serialize.Deserialize(reader)
+            Using FS As New FileStream(filename, FileMode.Open)
+                Dim settings As New System.Xml.XmlReaderSettings()
+                ' DTDs are refused and no resolver is set, so the reader fetches no external entities.
+                settings.DtdProcessing = System.Xml.DtdProcessing.Prohibit
+                settings.XmlResolver = Nothing
+                Using reader As System.Xml.XmlReader = System.Xml.XmlReader.Create(FS, settings)
+                    cal = serialize.Deserialize(reader)
+                End Using
             End Using
-            FS.Close()
         Catch ex As Exception
             MsgBox(ex.Message)
             Return Nothing

@@ -378,9 +378,9 @@ Partial Public Class clsCheck2Dcalibration
             ' This extension literal must stay the same as Ext and the one in the filename
             ' property.
             Dim filename As String = IO.Path.Combine(folder, filenameNoExtOrPath & ".ck2d")
-            Dim filestream As New System.IO.FileStream(filename, IO.FileMode.Create)
-            serialize.Serialize(filestream, Me)
-            filestream.Close()
+            Using filestream As New System.IO.FileStream(filename, IO.FileMode.Create)
+                serialize.Serialize(filestream, Me)
+            End Using
             Return True
         Catch ex As Exception
             MsgBox(ex.Message)
@@ -394,9 +394,9 @@ Partial Public Class clsCheck2Dcalibration
     Public Shared Function LoadXML(ByVal filename As String) As clsCheck2Dcalibration
         Dim cal As New clsCheck2Dcalibration
         Try
-            Dim filestream As New IO.FileStream(filename, IO.FileMode.Open)
-            cal = CType(serialize.Deserialize(filestream), clsCheck2Dcalibration)
-            filestream.Close()
+            Using filestream As New IO.FileStream(filename, IO.FileMode.Open)
+                cal = CType(serialize.Deserialize(filestream), clsCheck2Dcalibration)
+            End Using
         Catch ex As Exception
             MsgBox(ex.Message)
         End Try

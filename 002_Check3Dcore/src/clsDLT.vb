@@ -106,11 +106,11 @@ Partial Public Class clsDLT
     ''' </summary>
     Public Function SaveXML(ByVal filename As String)
         Try
-            Dim fs As New System.IO.FileStream(filename,
+            Using fs As New System.IO.FileStream(filename,
                 System.IO.FileMode.Create)
 
-            serialize.Serialize(fs, Me)
-            fs.Close()
+                serialize.Serialize(fs, Me)
+            End Using
             Return True
         Catch ex As Exception
             MsgBox(ex.Message)
@@ -131,9 +131,9 @@ Partial Public Class clsDLT
         Dim DLTtemp As New clsDLT
 
         Try
-            Dim fs As New System.IO.FileStream(filename, System.IO.FileMode.Open)
-            DLTtemp = DirectCast(serialize.Deserialize(fs), clsDLT)
-            fs.Close()
+            Using fs As New System.IO.FileStream(filename, System.IO.FileMode.Open)
+                DLTtemp = DirectCast(serialize.Deserialize(fs), clsDLT)
+            End Using
         Catch ex As Exception
             MsgBox(ex.Message)
             Return Nothing

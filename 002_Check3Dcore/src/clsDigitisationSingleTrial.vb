@@ -262,7 +262,7 @@ Public Class clsDigitisationSingleTrial
         Dim LS = OrderedDigitisedPoints
         For i As Integer = 0 To LS.Count - 1
 
-            ' Reset for each point so that, without a calibration, no plane columns are written.
+            ' Reset for each point.
             ptPlane = New System.Windows.Point
 
             'Convert the points first to coordinate plane
@@ -271,9 +271,8 @@ Public Class clsDigitisationSingleTrial
             End If
 
             strClipBoard = LS(i).FrameIndex & "," & LS(i).ptPixels.X & "," & LS(i).ptPixels.Y
-            ' Plane columns are added only when both plane values are non-zero, so rows hold three
-            ' or five fields; a point lying on a plane axis loses them.
-            If ptPlane.X <> 0 AndAlso ptPlane.Y <> 0 Then
+            ' Plane columns are added only with a calibration, so rows hold three or five fields.
+            If Not CameraCalibration Is Nothing Then
                 strClipBoard &= "," & ptPlane.X & "," & ptPlane.Y
             End If
 
@@ -308,9 +307,9 @@ Public Class clsDigitisationSingleTrial
     Public Sub SaveXML()
         Try
             ' FileMode.Create truncates any existing file.
-            Dim FstreamWrite As New FileStream(Filename, FileMode.Create)
-            serialize.Serialize(FstreamWrite, Me)
-            FstreamWrite.Close()
+            Using FstreamWrite As New FileStream(Filename, FileMode.Create)
+                serialize.Serialize(FstreamWrite, Me)
+            End Using
         Catch ex As Exception
             ' Errors are only shown, so the caller cannot tell the save failed.
             MsgBox(ex.Message)
@@ -324,15 +323,22 @@ Public Class clsDigitisationSingleTrial
     ''' <remarks></remarks>
     Public Shared Function LoadXML(ByVal Filename As String) As clsDigitisationSingleTrial
         Try
-            Dim FstreamRead As New FileStream(Filename, FileMode.Open)
-            LoadXML = serialize.Deserialize(FstreamRead)
-            FstreamRead.Close()
+            Using FstreamRead As New FileStream(Filename, FileMode.Open)
+                LoadXML = serialize.Deserialize(FstreamRead)
+            End Using
         Catch ex As Exception
             ' Any failure, such as a missing file or bad XML, yields an empty trial with
             ' FrameCount 0 and no point list, not Nothing.
             LoadXML = New clsDigitisationSingleTrial
+            ' A file that is there but cannot be read is reported, and the trial gets no filename,
+            ' so that no save replaces the points stored in it.
+            If File.Exists(Filename) Then
+                MsgBox(ex.Message)
+                Return LoadXML
+            End If
         End Try
-        ' This is applied to the empty trial too, so its next save creates the file at this path.
+        ' This is applied to the empty trial of a missing file too, so its next save creates the
+        ' file at this path.
         LoadXML.Filename = Filename
     End Function
 

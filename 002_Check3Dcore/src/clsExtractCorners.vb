@@ -30,13 +30,14 @@ Partial Public Class clsExtractCorners
 
         Dim grayscaleImage As Image(Of Gray, Byte) = FirstImage.Convert(Of Gray, Byte)()
 
-        ' NumberOfSquares is passed unchanged as the pattern size.
-        Dim corners As Drawing.PointF() = CameraCalibration.FindChessboardCorners(grayscaleImage, NumberOfSquares, CALIB_CB_TYPE.ADAPTIVE_THRESH)
+        ' The finder takes the inner corners, one fewer than the squares on each side.
+        Dim PatternSize As New Drawing.Size(NumberOfSquares.Width - 1, NumberOfSquares.Height - 1)
+        Dim corners As Drawing.PointF() = CameraCalibration.FindChessboardCorners(grayscaleImage, PatternSize, CALIB_CB_TYPE.ADAPTIVE_THRESH)
 
 
         If corners Is Nothing Then
 
-            corners = CameraCalibration.FindChessboardCorners(grayscaleImage, NumberOfSquares, CALIB_CB_TYPE.DEFAULT)
+            corners = CameraCalibration.FindChessboardCorners(grayscaleImage, PatternSize, CALIB_CB_TYPE.DEFAULT)
 
         End If
 

@@ -16,7 +16,9 @@ Public Class clsImageProcessing
                 imageImage = imageImage.[Add](deltaValue)
             End If
 
-            Return imageImage.Bitmap
+            ' ToBitmap copies the pixels; Bitmap would share them with imageImage, which is freed
+            ' once it is collected.
+            Return imageImage.ToBitmap()
         Catch
         End Try
     End Function

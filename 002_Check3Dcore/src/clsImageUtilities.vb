@@ -41,23 +41,27 @@ Public Class clsImageUtilities
 
     Public Shared Function LoadPhoto(ByVal filename As String, Optional ByVal NewSize As System.Drawing.Size = Nothing) As Bitmap
         If File.Exists(filename) Then
-            Dim fs As New FileStream(filename, FileMode.Open)
+            ' Opened for reading only, so a read-only file or one open in another program loads
+            ' too; Using closes it when decoding fails.
+            Using fs As New FileStream(filename, FileMode.Open, FileAccess.Read)
 
-            ' An empty file returns Nothing without trying to decode it.
-            If fs.Length > 0 Then
-                Dim bm As Bitmap
-                bm = Image.FromStream(fs)
-                fs.Close()
-                ' A default Size has Width 0, so resizing happens only when a non-zero width is
-                ' passed; Height is used as given.
-                If NewSize.Width <> 0 Then
-                    Dim imgEMGU As New Emgu.CV.Image(Of Bgr, Byte)(bm)
-                    bm = imgEMGU.Resize(NewSize.Width, NewSize.Height, Emgu.CV.CvEnum.INTER.CV_INTER_LINEAR).ToBitmap
+                ' An empty file returns Nothing without trying to decode it.
+                If fs.Length > 0 Then
+                    Dim bm As Bitmap
+                    ' A copy: GDI+ reads a bitmap's source stream for the bitmap's whole life, and
+                    ' this file is closed on return.
+                    Using img As Image = Image.FromStream(fs)
+                        bm = New Bitmap(img)
+                    End Using
+                    ' A default Size has Width 0, so resizing happens only when a non-zero width is
+                    ' passed; Height is used as given.
+                    If NewSize.Width <> 0 Then
+                        Dim imgEMGU As New Emgu.CV.Image(Of Bgr, Byte)(bm)
+                        bm = imgEMGU.Resize(NewSize.Width, NewSize.Height, Emgu.CV.CvEnum.INTER.CV_INTER_LINEAR).ToBitmap
+                    End If
+                    Return bm
                 End If
-                Return bm
-            Else
-                fs.Close()
-            End If
+            End Using
         End If
 
         Return Nothing
@@ -65,20 +69,17 @@ Public Class clsImageUtilities
 
     Public Shared Function LoadEMGU(ByVal filename As String) As Object
         If File.Exists(filename) Then
-            Dim fs As New FileStream(filename, FileMode.Open)
+            Using fs As New FileStream(filename, FileMode.Open, FileAccess.Read)
 
-            If fs.Length > 0 Then
-                Dim bm As Bitmap
-                bm = Image.FromStream(fs)
-                fs.Close()
-                ' Converts to single-channel 8-bit grey; the result is typed as Object, so callers
-                ' must cast it to Image(Of Gray, Byte).
-                Dim ImageEmgu = New Emgu.CV.Image(Of Gray, Byte)(bm)
-                Return ImageEmgu
-
-            Else
-                fs.Close()
-            End If
+                If fs.Length > 0 Then
+                    Dim bm As Bitmap
+                    bm = Image.FromStream(fs)
+                    ' Converts to single-channel 8-bit grey while the file is still open; the result
+                    ' is typed as Object, so callers must cast it to Image(Of Gray, Byte).
+                    Dim ImageEmgu = New Emgu.CV.Image(Of Gray, Byte)(bm)
+                    Return ImageEmgu
+                End If
+            End Using
         End If
 
         Return Nothing
@@ -88,7 +89,10 @@ Public Class clsImageUtilities
     Public Shared Function LoadPhoto(ByVal bytes() As Byte) As Bitmap
         Dim ms As New IO.MemoryStream(bytes)
         Dim bm As Bitmap
-        bm = Image.FromStream(ms)
+        ' A copy, as in LoadPhoto from a file, because the stream is closed below.
+        Using img As Image = Image.FromStream(ms)
+            bm = New Bitmap(img)
+        End Using
         ms.Close()
         Return bm
     End Function

@@ -280,9 +280,9 @@ Public Class clsMarkerConfig
             ' Set before serializing so the saved file carries the save time.
             DateLastEdited = Now()
             ' FileMode.Create overwrites any existing file with the same name.
-            Dim fs As System.IO.FileStream = New System.IO.FileStream(MarkerFilename(FilenameNoPath), IO.FileMode.Create)
-            serialize.Serialize(fs, Me)
-            fs.Close()
+            Using fs As System.IO.FileStream = New System.IO.FileStream(MarkerFilename(FilenameNoPath), IO.FileMode.Create)
+                serialize.Serialize(fs, Me)
+            End Using
 
         Catch ex As Exception
             MsgBox(ex.Message)
@@ -294,13 +294,13 @@ Public Class clsMarkerConfig
     ''' </summary>
     Public Shared Function LoadXML(Filename As String) As clsMarkerConfig
         Try
-            Dim fs As System.IO.FileStream = New System.IO.FileStream(Filename, IO.FileMode.Open)
-            Dim lMC As clsMarkerConfig = serialize.Deserialize(fs)
-            ' Uses the actual file name, so a later SaveXML writes back to this same file even
-            ' when the name differs from UniqueID.
-            lMC.FilenameNoPath = System.IO.Path.GetFileName(Filename)
-            fs.Close()
-            Return lMC
+            Using fs As System.IO.FileStream = New System.IO.FileStream(Filename, IO.FileMode.Open)
+                Dim lMC As clsMarkerConfig = serialize.Deserialize(fs)
+                ' Uses the actual file name, so a later SaveXML writes back to this same file even
+                ' when the name differs from UniqueID.
+                lMC.FilenameNoPath = System.IO.Path.GetFileName(Filename)
+                Return lMC
+            End Using
 
         Catch ex As Exception
             Return Nothing

@@ -27,10 +27,9 @@ Public Class clsSettings
     ''' </summary>
     Public Shared Function SaveXML()
         Try
-            Dim fs As System.IO.FileStream = New System.IO.FileStream(Filename, System.IO.FileMode.Create)
-            serialize.Serialize(fs, mySettings)
-
-            fs.Close()
+            Using fs As System.IO.FileStream = New System.IO.FileStream(Filename, System.IO.FileMode.Create)
+                serialize.Serialize(fs, mySettings)
+            End Using
             Return True
         Catch ex As Exception
             MsgBox(ex.Message)
@@ -40,10 +39,9 @@ Public Class clsSettings
     Public Shared Sub LoadXML()
         Dim local As New clsSettings()
         Try
-            Dim fs As System.IO.FileStream = New System.IO.FileStream(Filename, System.IO.FileMode.Open)
-            mySettings = CType(serialize.Deserialize(fs), clsSettings)
-
-            fs.Close()
+            Using fs As System.IO.FileStream = New System.IO.FileStream(Filename, System.IO.FileMode.Open)
+                mySettings = CType(serialize.Deserialize(fs), clsSettings)
+            End Using
         Catch ex As Exception
             ' Any failure, including a missing file, falls back to default options, all False.
             mySettings = New clsSettings '  defaults

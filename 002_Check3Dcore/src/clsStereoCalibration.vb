@@ -284,9 +284,9 @@ Public Class clsStereoCalibration
     Public Function SaveXML(ByVal folder As String, ByVal filenameNoExtOrPath As String) As Boolean
         Try
             Dim serialize As New XmlSerializer(GetType(clsStereoCalibration))
-            Dim filestream As New FileStream(Path.Combine(folder, filenameNoExtOrPath & "." & frmCalibrateStereo.Ext), FileMode.Create)
-            serialize.Serialize(filestream, Me)
-            filestream.Close()
+            Using filestream As New FileStream(Path.Combine(folder, filenameNoExtOrPath & "." & frmCalibrateStereo.Ext), FileMode.Create)
+                serialize.Serialize(filestream, Me)
+            End Using
             Return True
         Catch ex As Exception
             MsgBox(ex.Message)

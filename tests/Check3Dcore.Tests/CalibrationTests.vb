@@ -62,6 +62,11 @@ Public Class CalibrationTests
                 bmp.Save(files(5), Imaging.ImageFormat.Png)
             End Using
 
+            ' The viewer's photo loads while another program has the file open for reading.
+            Using Held As New FileStream(files(0), FileMode.Open, FileAccess.Read, FileShare.Read)
+                Assert.Equal(640, clsImageUtilities.LoadPhoto(files(0)).Width)
+            End Using
+
             ' As frmCalibrateCamera: extract, leave out the image without a board, calibrate.
             Dim cal As New clsCameraCalibrationParameters(SquareSize, Squares)
             Assert.True(cal.ExtractCorners(files, 0, New List(Of Integer), False, False))
@@ -70,6 +75,7 @@ Public Class CalibrationTests
             Assert.False(data(5).IsCornersFound)
             Assert.Equal(clsExtractCorners.ERROR_CODE.NotFound, data(5).ErrorCode)
             Assert.Equal(36, data(0).ExtractedCorners.Count)
+            Assert.Equal(36, clsExtractCorners.RawFunction(files(0), New Size(Squares, Squares)).Count)
 
             cal.ConfigureCalibration(New List(Of Integer) From {1}, New List(Of Integer) From {5}, False, 100, False)
             cal.RefineCalibration()

@@ -20,5 +20,15 @@ Public Class DigitisationTests
         Assert.Equal(New Windows.Point(31, 41), Loaded.PointAtFrameAndMarkerID(1, 1).ptPixels)
         Assert.False(Loaded.IsPointAtFrameAndMarkerID(2, 0))
         Assert.Equal({0, 0, 1, 1}, Loaded.OrderedDigitisedPoints.Select(Function(p) p.FrameIndex).ToArray())
+
+        ' A trial file that cannot be read is not saved over by the next point.
+        Dim Broken As String = FilenameNoExt & "." & clsDigitisationSingleTrial.Ext
+        IO.File.WriteAllText(Broken, "<clsDigitisationSingleTrial>")
+        Try
+            clsDigitisationSingleTrial.LoadXML(Broken).AddDigitisationPoint(0, New Windows.Point(1, 2), 0)
+        Catch ex As Exception
+            ' With no display here, the message box that reports the file throws.
+        End Try
+        Assert.Equal("<clsDigitisationSingleTrial>", IO.File.ReadAllText(Broken))
     End Sub
 End Class

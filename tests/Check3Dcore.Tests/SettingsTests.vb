@@ -11,5 +11,24 @@ Public Class SettingsTests
         Assert.True(clsSettings.mySettings.IsAdvanceMarker)
         Assert.False(clsSettings.mySettings.IsShowMarkers)
         Assert.True(clsSettings.mySettings.IsIncludeUVdata)
+
+        ' A file that cannot be read gives the defaults and is then saved over.
+        IO.File.WriteAllText(IO.Path.Combine(AppPath, "Settings.xml"), "<clsSettings>")
+        clsSettings.LoadXML()
+        Assert.False(clsSettings.mySettings.IsAdvanceMarker)
+        Assert.True(clsSettings.SaveXML())
+    End Sub
+
+    <Fact>
+    Public Sub ReconstructionSettingsSaveBackToTheirOwnFile()
+        Dim Modes = {clsCalibrationConfig.SetupMode.CalibrationSetup, clsCalibrationConfig.SetupMode.ReconstructionSetup}
+        For Each Mode In Modes
+            Assert.True(New clsCalibrationConfig({"C:\Left"}, 20, 8 + Mode, ".bmp", Mode).SaveXML())
+        Next
+        Dim Config = clsCalibrationConfig.LoadXML(Modes(1))
+        Config.SquareCount = 12
+        Assert.True(Config.SaveXML())
+        Assert.Equal(8, clsCalibrationConfig.LoadXML(Modes(0)).SquareCount)
+        Assert.Equal(12, clsCalibrationConfig.LoadXML(Modes(1)).SquareCount)
     End Sub
 End Class
