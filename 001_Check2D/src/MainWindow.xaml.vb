@@ -202,6 +202,8 @@ Class MainWindow
             MsgBox("Please select marker template before continuing", MsgBoxStyle.OkOnly, "Error")
             Exit Sub
         End If
+        ' Clicks with no trial loaded have nowhere to be stored.
+        If CurrentTrial Is Nothing Then Exit Sub
 
         ' The point is stored against the current frame and the current marker ID.
         CurrentTrial.AddDigitisationPoint(AnalysisInfo.CurrentFrame, ptPixels, MarkerConfigLibrary.CurrentMarkerID)

@@ -140,8 +140,9 @@ Public Class ctrlCalibrationLibrary
                 Exit Sub
             End If
             Dim NewCalibration As clsCheck2Dcalibration = clsCheck2Dcalibration.LoadXML(OpenFile)
-            ' Nothing means the file could not be read, and then no copy happens.
-            If NewCalibration Is Nothing = False Then
+            ' LoadXML gives an empty calibration, with no ID, when the file could not be read, and
+            ' then no copy happens.
+            If NewCalibration.UniqueID <> "" Then
                 ' The target name comes from the calibration's own filename, not the picked file's
                 ' name. Duplicates are detected by that name.
                 Dim NewFilename As String = NewCalibration.filename(CalibrationFolder)
@@ -152,6 +153,7 @@ Public Class ctrlCalibrationLibrary
                 End If
                 File.Copy(OpenFile, NewFilename, True)
                 CalibrationList.PopulateMe(CalibrationFolder)
+                RaiseEvent _CalibrationLibraryChanged()
             End If
         End If
     End Sub

@@ -7,8 +7,8 @@ Partial Public Class ctrlCalibrationList
     Public Event _CheckedChanged As CheckedChangedDelegate
 
     ''' <summary>
-    ''' Rebuilds the list from every .ck2d file in the folder, newest first; the stack panel order
-    ''' must match CalibrationsSorted index for index.
+    ''' Rebuilds the list from every readable .ck2d file in the folder, newest first; the stack
+    ''' panel order must match CalibrationsSorted index for index.
     ''' </summary>
     Public Sub PopulateMe(ByVal CalibrationFolder As String)
         Me.stpContainer.Children.Clear()
@@ -23,7 +23,10 @@ Partial Public Class ctrlCalibrationList
 
         Dim Calibrations As New List(Of clsCheck2Dcalibration)
         For i As Integer = 0 To fileEntries.Count - 1
-            Calibrations.Add(clsCheck2Dcalibration.LoadXML(fileEntries(i)))
+            Dim Calibration As clsCheck2Dcalibration = clsCheck2Dcalibration.LoadXML(fileEntries(i))
+            ' A file that could not be read comes back empty, with no ID (LoadXML has shown why),
+            ' and is not listed.
+            If Calibration.UniqueID <> "" Then Calibrations.Add(Calibration)
         Next
 
         Dim SortedList = From Ret In Calibrations Order By Ret.DateCreated Descending

@@ -129,7 +129,7 @@ Public Class ctrlPlanarPoints
                     Return i
                 End If
             Next
-            Return 0
+            Return -1
         End Get
     End Property
 

@@ -58,8 +58,9 @@ Public Class frmCalculateExtrinsicParameters
     End Sub
 
     Public Sub ZoomChange(ByVal Change As Single)
-        ' Zoom accumulates from 1 in steps of 0.25, so two zoom-ins give 1.5.
-        _Zoom += Change
+        ' Zoom accumulates from 1 in steps of 0.25, so two zoom-ins give 1.5; it never goes below
+        ' 0.05, as in ctrlPointViewerWithZoom.
+        _Zoom = Math.Max(0.05F, _Zoom + Change)
         MainViewer.Zoom = _Zoom
 
         Dim ptMouse As New Windows.Point()

@@ -149,10 +149,10 @@ Public Class frmCalculateExtrinsicParametersObselete
 #Region "Zoom"
     ''' <summary>
     ''' Change is added to the running zoom; from 1.0, two zoom-ins give 1.5, and four zoom-outs
-    ''' give 0.
+    ''' give 0.05, the least zoom, as in ctrlPointViewerWithZoom.
     ''' </summary>
     Public Sub ZoomChange(ByVal Change As Single)
-        _Zoom = _Zoom + Change
+        _Zoom = Math.Max(0.05F, _Zoom + Change)
         MainViewer.Zoom = _Zoom
     End Sub
 
