@@ -12,10 +12,12 @@ namespace BRIBEMEX.ReadCine
     {
         public string sFilename;
         private IntPtr cineHandle = IntPtr.Zero;
+        // Kept in a field: the SDK calls it after the constructor returns, so it must not be collected.
+        private DllInterface.CallBack dCallBack;
 
         public clsMain(int Handle, string sExecutable)
         {
-            DllInterface.CallBack dCallBack = CB;
+            dCallBack = CB;
             DllInterface.PhException.CheckError(DllInterface.Phcon.PhRegisterClientEx(Handle,
                                                System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(sExecutable)), dCallBack, 607));
         }
