@@ -183,6 +183,8 @@ Public Class ctrlCameraFolder
 
     Private Sub txtLeftFolder_PreviewDrop(sender As Object, e As System.Windows.DragEventArgs) Handles txtLeftFolder.PreviewDrop
         Dim Data As Array = e.Data.GetData(DataFormats.FileDrop)
+        ' Dropped text carries no file list, so the box keeps its folder.
+        If Data Is Nothing Then Exit Sub
         ' Only the first dropped path is used; further items are ignored.
         txtLeftFolder.Text = Data.GetValue(0).ToString
         RefreshFileCount(0)
@@ -199,6 +201,7 @@ Public Class ctrlCameraFolder
 
     Private Sub txtRightFolder_PreviewDrop(sender As Object, e As System.Windows.DragEventArgs) Handles txtRightFolder.PreviewDrop
         Dim Data As Array = e.Data.GetData(DataFormats.FileDrop)
+        If Data Is Nothing Then Exit Sub
         txtRightFolder.Text = Data.GetValue(0).ToString
         RefreshFileCount(1)
     End Sub

@@ -65,6 +65,7 @@ Public Class ctrlDigitisationPanel
                 ' Make a copy of the current image and then process if brightness/contrast/histogram has changed from the base setting
                 Dim imageProcessed As New Bitmap(value)
                 If BrightnessGain.Brightness <> 0 OrElse BrightnessGain.IsHistogramAdjustment Then
+                    imageProcessed.Dispose()
                     imageProcessed = clsImageProcessing.ProcessImages(_CurrentImage, BrightnessGain.IsHistogramAdjustment, BrightnessGain.Brightness)
                 End If
                 imgMain.Source = clsImageUtilities.LoadImageSourceFromBitmap(imageProcessed)
@@ -229,6 +230,8 @@ Public Class ctrlDigitisationPanel
     ''' written to the template file straight away.
     ''' </summary>
     Private Sub ctrlDigitisationPanel_KeyDown(sender As Object, e As System.Windows.Input.KeyEventArgs) Handles Me.KeyDown
+        ' No marker has been chosen yet, so there is no size to change.
+        If _CurrentMarker.ID = 0 Then Exit Sub
         Dim x As Single = 0
         If e.Key = Key.A Then
             x = 1

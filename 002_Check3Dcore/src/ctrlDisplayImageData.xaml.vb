@@ -2,8 +2,8 @@ Imports System.Windows
 Imports System.Windows.Media
 Partial Public Class ctrlDisplayImageData
     ''' <summary>
-    ''' True only while the constructor runs, so checkbox events raised during setup are not passed
-    ''' on as user changes.
+    ''' True only while the constructor or UpdateEntry runs, so checkbox events raised by code are
+    ''' not passed on as user changes.
     ''' </summary>
     Dim IsCodeGeneratedEvent As Boolean
     ''' <summary>
@@ -31,6 +31,7 @@ Partial Public Class ctrlDisplayImageData
 
     Dim zoom As Single = 1
     Public Sub UpdateEntry(ByVal entry As clsImageData, ByVal Index As Integer, ByVal OverallProjectionErrorForAllImages As Nullable(Of Single))
+        IsCodeGeneratedEvent = True
 
         ' Exclusion is only offered when exactly four corners exist. This method never re-enables
         ' the box.
@@ -74,6 +75,7 @@ Partial Public Class ctrlDisplayImageData
             Me.Background = Nothing
         End If
 
+        IsCodeGeneratedEvent = False
     End Sub
 
     ''' <summary>

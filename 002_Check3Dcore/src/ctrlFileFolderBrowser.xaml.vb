@@ -153,7 +153,8 @@ Public Class ctrlFileFolderBrowser
         Get
             Select Case _CurrentMode
                 Case IMAGE_MODE.Image
-                    If Not Files Is Nothing Then Return Files.Count
+                    ' A folder of images has no frame rate.
+                    Return 0
                 Case IMAGE_MODE.Cine
                     If Not _CineReader Is Nothing AndAlso _CineReader.sFilename <> "" Then Return _CineReader.iFrameRate
                 Case IMAGE_MODE.Video
@@ -415,6 +416,8 @@ Public Class ctrlFileFolderBrowser
 
     Private Sub txtFileFolderPath_PreviewDrop(sender As Object, e As Windows.DragEventArgs) Handles txtFileFolderPath.PreviewDrop
         Dim acceptedFiles As Array = e.Data.GetData(System.Windows.Forms.DataFormats.FileDrop)
+        ' Dropped text carries no file list, so the current trial stays.
+        If acceptedFiles Is Nothing Then Exit Sub
         ' Only the first dropped path is used.
         CurrentFileFolder = acceptedFiles.GetValue(0).ToString()
     End Sub

@@ -127,7 +127,8 @@ Partial Public Class ctrlPointViewerWithZoom : Inherits System.Windows.Controls.
     cnvMain.LayoutTransform = txfrmOriginal ' Restore our original layout transform
 
     ' Image.FromStream needs the stream to stay open while the bitmap is in use, so mem is not
-    ' disposed.
+    ' disposed. Saving left it at the end, so it is read back from the start.
+    mem.Position = 0
     Dim image2 As System.Drawing.Bitmap = CType(System.Drawing.Image.FromStream(mem), System.Drawing.Bitmap)
 
     'File write section

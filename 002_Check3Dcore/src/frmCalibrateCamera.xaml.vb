@@ -476,8 +476,9 @@ Public Class frmCalibrateCamera
 
         DoEvents()
 
-        ' Emptied here and refilled from the chosen model's image data by LoadCameraModel.
-        Me.ImageData = New List(Of clsImageData)
+        ' Reset to the images' corners here and replaced by the chosen model's image data in
+        ' LoadCameraModel, so a combination left without a model still has its images.
+        Me.ImageData = cal.ImageData
 
         '***********
         'Do many things here
@@ -551,9 +552,10 @@ Public Class frmCalibrateCamera
 Label1:
         cmdExtractCorners.IsEnabled = True
         Me.cmdVisualiseCoverage2D.IsEnabled = True
-        Me.cmdVisualiseCoverage3D.IsEnabled = True
+        ' 3D coverage and OK need a solved model for the combination shown.
+        Me.cmdVisualiseCoverage3D.IsEnabled = cal.Models IsNot Nothing AndAlso cal.Models(CurrentAssumptionIndex) IsNot Nothing
         cmdRecalibrate.IsEnabled = True
-        cmdOK.IsEnabled = True
+        cmdOK.IsEnabled = Me.cmdVisualiseCoverage3D.IsEnabled
         cmdCancel.IsEnabled = True
     End Sub
 

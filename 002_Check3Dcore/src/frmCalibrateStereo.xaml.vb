@@ -43,7 +43,7 @@ Partial Public Class frmCalibrateStereo
 
     Public ReadOnly Property StereoCalibration As clsStereoCalibration
         Get
-            ' This is Nothing until Recalibrate has been clicked once.
+            ' This is Nothing until a Recalibrate click has loaded both folders.
             Return _StereoCalibration
         End Get
     End Property
@@ -58,8 +58,9 @@ Partial Public Class frmCalibrateStereo
         If blnSuccess = True Then
             RunCalibration(indicesToIgnore)
         Else
-            ' If loading fails, _StereoCalibration is still assigned, so the next Recalibrate
-            ' click goes to RunCalibration rather than reloading.
+            ' If loading fails, _StereoCalibration is cleared, so the next Recalibrate click
+            ' loads the folders again rather than calibrating unloaded data.
+            _StereoCalibration = Nothing
             Status = "Loading calibration files failed."
         End If
     End Sub
