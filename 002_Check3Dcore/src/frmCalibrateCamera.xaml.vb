@@ -519,6 +519,7 @@ Public Class frmCalibrateCamera
             p1.Start()
 
             p1.WaitForExit()
+            p1.Dispose()
 
             ' Assigning the WithEvents field re-attaches the message and points-found handlers to
             ' the loaded object.
@@ -624,7 +625,7 @@ Label1:
         Me.Dispatcher.BeginInvoke(New Action(Sub() Status = NumberOfImagesWhereCornersFound & " images that have detected corners."))
     End Sub
 
-    Public ReadOnly Property SquareSize As Integer
+    Public ReadOnly Property SquareSize As Single
         Get
             Return Me.BoardDetails.SquareSize
         End Get
