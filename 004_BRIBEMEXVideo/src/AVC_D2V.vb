@@ -61,6 +61,7 @@ Public Class AVC_D2V
                     DoEvents()
                     Threading.Thread.Sleep(1000)
                 Loop
+                .Dispose()
 
             End With
         End If

@@ -1,8 +1,8 @@
 Public Class FileInfo
     Dim _mediaInfo As BRIBEMEX.Video.Info.clsMediaInfo
     ''' <summary>
-    ''' On failure this only shows a message and leaves _mediaInfo as Nothing. Reading FrameCount or
-    ''' FrameRate afterwards then throws NullReferenceException.
+    ''' On failure this only shows a message and leaves _mediaInfo as Nothing. FrameCount and
+    ''' FrameRate then give 0.
     ''' </summary>
     Sub New(ByVal filename As String)
         Try
@@ -14,13 +14,13 @@ Public Class FileInfo
 
     Public ReadOnly Property FrameCount As Integer
         Get
-            Return _mediaInfo.FrameCount
+            Return If(_mediaInfo Is Nothing, 0, _mediaInfo.FrameCount)
         End Get
     End Property
 
     Public ReadOnly Property FrameRate As Integer
         Get
-            Return _mediaInfo.FrameRate
+            Return If(_mediaInfo Is Nothing, 0, _mediaInfo.FrameRate)
         End Get
     End Property
 End Class

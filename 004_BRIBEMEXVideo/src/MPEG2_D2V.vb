@@ -52,6 +52,7 @@ Public Class MPEG2_D2V
                 DoEvents()
                 Thread.Sleep(1000)
             Loop
+            .Dispose()
         End With
     End Sub
 

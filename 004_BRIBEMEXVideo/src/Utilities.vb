@@ -57,8 +57,10 @@ Public Class Utilities
 
         Dim batchfile = My.Application.Info.DirectoryPath & "\InstallAVIsynth.bat"
         Dim command = "Avisynth_258.exe /S"
-        ' The one-line batch file is rewritten in the application folder on every call.
+        ' The batch file is rewritten in the application folder on every call. It first changes to
+        ' its own folder, because an elevated batch starts in the system folder.
         Dim SW = IO.File.CreateText(batchfile)
+        SW.WriteLine("cd /d ""%~dp0""")
         SW.WriteLine(command)
         SW.Close()
 
@@ -93,6 +95,7 @@ Public Class Utilities
         Dim batchfile = My.Application.Info.DirectoryPath & "\InstallMediaInfoDLL.bat"
         Dim command = "MediaInfo_DLL.exe /S"
         Dim SW = IO.File.CreateText(batchfile)
+        SW.WriteLine("cd /d ""%~dp0""")
         SW.WriteLine(command)
         SW.Close()
 

@@ -28,7 +28,7 @@ Partial Public Class ReadFile
         Try
             _mediaInfo = New Info.clsMediaInfo(VideoFilename)
             ' If MediaInfo throws, _IsInterlaced and _IsMPEG2 keep their default False, so the
-            ' file is treated as progressive and not MPEG-2.
+            ' file is treated as progressive and not MPEG-2, and is read through DirectShow.
             _IsInterlaced = _mediaInfo.Interlaced
             _IsMPEG2 = _mediaInfo.IsMpeg2
 
@@ -46,7 +46,7 @@ Partial Public Class ReadFile
         Dim AVSfile = sTempFolderForAVSfile & "\read.avs"
         ' Collapses the doubled separator when the folder already ends in one, e.g. "C:\Temp\"
         ' gives "C:\Temp\read.avs".
-        AVSfile = AVSfile.Replace("\\", "\")
+        AVSfile = AVSfile.Replace("\\read.avs", "\read.avs")
         ' Every instance writes the same read.avs in the given folder and overwrites any earlier
         ' script.
         Dim SW = IO.File.CreateText(AVSfile)
@@ -67,7 +67,7 @@ Partial Public Class ReadFile
                     SW.WriteLine("MPEG2Source(""" & _MPEG2_D2V.sD2Vfilename & """)")
 
                 Else
-                    If _mediaInfo.Container = "MPEG-4" Then
+                    If _mediaInfo IsNot Nothing AndAlso _mediaInfo.Container = "MPEG-4" Then
                         SW.WriteLine("LoadPlugin(""" & ffms2_location & """)")
                         SW.WriteLine("FFVideoSource(""" & VideoFilename & """)")
                         ' Forces the script's rate to the rate MediaInfo reports.
@@ -76,7 +76,7 @@ Partial Public Class ReadFile
                     Else
                         ' MPEG-4 containers were handled above, so this catches raw AVC streams
                         ' and AVC inside other containers.
-                        Dim bIsAVC = _mediaInfo.Container = "AVC" OrElse _mediaInfo.VideoFormat = "AVC"
+                        Dim bIsAVC = _mediaInfo IsNot Nothing AndAlso (_mediaInfo.Container = "AVC" OrElse _mediaInfo.VideoFormat = "AVC")
                         If bIsAVC Then
                             _AVC_D2V = New AVC_D2V(VideoFilename)
                             _AVC_D2V.WriteDGA()
@@ -107,7 +107,7 @@ Partial Public Class ReadFile
     End Sub
     ''' <summary>
     ''' Metadata-only instance with no reader. IsFileLoaded is False, so FrameRate and FieldCount
-    ''' come from MediaInfo.
+    ''' come from MediaInfo, and are 0 when MediaInfo failed.
     ''' </summary>
     Public Sub New(ByVal VideoFilename As String)
         InitializeComponent()
@@ -201,7 +201,7 @@ Partial Public Class ReadFile
 
                 Return VideoReader.FrameRate
             Else
-                Return _mediaInfo.FrameRate
+                Return If(_mediaInfo Is Nothing, 0, _mediaInfo.FrameRate)
 
             End If
 
@@ -247,7 +247,7 @@ Partial Public Class ReadFile
             Else
                 ' Without a reader, the MediaInfo count is returned as is and is not doubled for
                 ' interlaced video.
-                Return _mediaInfo.FrameCount
+                Return If(_mediaInfo Is Nothing, 0, _mediaInfo.FrameCount)
 
             End If
 
@@ -273,7 +273,7 @@ Partial Public Class ReadFile
     End Property
     ReadOnly Property AspectRatio As Single
         Get
-            Return _mediaInfo.AspectRatio
+            Return If(_mediaInfo Is Nothing, 0, _mediaInfo.AspectRatio)
 
 
         End Get
@@ -381,7 +381,7 @@ Partial Public Class ReadFile2
         End If
 
         Dim AVSfile = sTempFolderForAVSfile & "\read.avs"
-        AVSfile = AVSfile.Replace("\\", "\")
+        AVSfile = AVSfile.Replace("\\read.avs", "\read.avs")
         Dim SW = IO.File.CreateText(AVSfile)
         ' Unlike ReadFile, MPEG-2 output is converted to YV12, and both AVC and MPEG-4 go through
         ' FFMS2. There are no forced-reader options.
@@ -394,7 +394,7 @@ Partial Public Class ReadFile2
 
         Else
 
-            If _mediaInfo.Container = "AVC" OrElse _mediaInfo.VideoFormat = "AVC" OrElse _mediaInfo.Container = "MPEG-4" Then
+            If _mediaInfo IsNot Nothing AndAlso (_mediaInfo.Container = "AVC" OrElse _mediaInfo.VideoFormat = "AVC" OrElse _mediaInfo.Container = "MPEG-4") Then
                 SW.WriteLine("LoadPlugin(""" & ffms2_location & """)")
                 SW.WriteLine("FFVideoSource(""" & VideoFilename & """)")
                 SW.WriteLine("AssumeFPS(" & _mediaInfo.FrameRate & ")")
@@ -511,7 +511,7 @@ Partial Public Class ReadFile2
     End Property
     ReadOnly Property AspectRatio As Single
         Get
-            Return _mediaInfo.AspectRatio
+            Return If(_mediaInfo Is Nothing, 0, _mediaInfo.AspectRatio)
 
 
         End Get

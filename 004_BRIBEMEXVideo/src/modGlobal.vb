@@ -32,10 +32,16 @@ Module modGlobal
     Public Function LoadBMP(ByVal sPhotoFilename As String) As Bitmap
         If Not File.Exists(sPhotoFilename) Then Return Nothing
 
-        Dim fs As New FileStream(sPhotoFilename, FileMode.Open)
-        Dim bmpPhoto As Bitmap = Bitmap.FromStream(fs)
-        fs.Close()
-        Return bmpPhoto
+        Dim fs As New FileStream(sPhotoFilename, FileMode.Open, FileAccess.Read)
+        Try
+            ' GDI+ reads from its stream for the bitmap's whole life, so a copy that needs no
+            ' stream is returned and the stream is closed even when decoding fails.
+            Using bmpStream As Image = Bitmap.FromStream(fs)
+                Return New Bitmap(bmpStream)
+            End Using
+        Finally
+            fs.Close()
+        End Try
     End Function
 
     Public Function LoadPhoto(ByVal sPhotoFilename As String) As BitmapImage
