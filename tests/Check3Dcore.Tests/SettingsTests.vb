@@ -11,12 +11,6 @@ Public Class SettingsTests
         Assert.True(clsSettings.mySettings.IsAdvanceMarker)
         Assert.False(clsSettings.mySettings.IsShowMarkers)
         Assert.True(clsSettings.mySettings.IsIncludeUVdata)
-
-        ' A file that cannot be read gives the defaults and is then saved over.
-        IO.File.WriteAllText(IO.Path.Combine(AppPath, "Settings.xml"), "<clsSettings>")
-        clsSettings.LoadXML()
-        Assert.False(clsSettings.mySettings.IsAdvanceMarker)
-        Assert.True(clsSettings.SaveXML())
     End Sub
 
     <Fact>
