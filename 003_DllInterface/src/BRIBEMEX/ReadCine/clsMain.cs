@@ -19,7 +19,7 @@ namespace BRIBEMEX.ReadCine
         {
             dCallBack = CB;
             DllInterface.PhException.CheckError(DllInterface.Phcon.PhRegisterClientEx(Handle,
-                                               System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(sExecutable)), dCallBack, 607));
+                                               System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(sExecutable)), dCallBack, DllInterface.Phcon.PHCONHEADERVERSION));
         }
 
         public clsMain()
