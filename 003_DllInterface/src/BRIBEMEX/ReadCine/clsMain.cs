@@ -122,14 +122,14 @@ namespace BRIBEMEX.ReadCine
 
         private bool IsHeadColor(int Head, uint CFA)
         {
-            uint CFA_VALUE;
+            uint HeadGrayMask;
 
             if ((CFA & DllInterface.CFA_VALUE.CFA_MASK) == 0) return false;    // Grayscale Camera
 
             if (Head >= 0)    // Headindex is -1 for a Flex
             {
-                CFA_VALUE = ((uint)CFA_MASK.TL_GRAY >> (int)Head);
-                if ((CFA & CFA_VALUE) != 0) return false;   // Grayscale head
+                HeadGrayMask = CFA_MASK.TL_GRAY >> Head;
+                if ((CFA & HeadGrayMask) != 0) return false;   // Grayscale head
             }
 
             return true;    // Color head
