@@ -97,7 +97,7 @@ namespace DllInterface
 
         public static bool isError(int result)
         {
-            return (result != 0 && result != 100) ? true : false;
+            return result != 0 && result != 100;
         }
 
         /// <summary>
