@@ -3,7 +3,7 @@ Public Class clsTest
     ''' <summary>
     ''' Has no body, so calling it does nothing.
     ''' </summary>
-    Public Sub RUnMe()
+    Public Sub RunMe()
     End Sub
 
 End Class
