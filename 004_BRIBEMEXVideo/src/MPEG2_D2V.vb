@@ -33,11 +33,11 @@ Public Class MPEG2_D2V
         sOutputFile = """" & sDirectory & "\" & sFilenameWithoutExtension & """"
         sInputFile = """" & sFilenameFullPath & """"
 
-        Dim blah As New Process
+        Dim proc As New Process
         ' The handler is attached before Start so no early output lines are lost.
         ' BeginOutputReadLine needs UseShellExecute False and redirected output.
-        AddHandler blah.OutputDataReceived, AddressOf OutputHandler
-        With blah
+        AddHandler proc.OutputDataReceived, AddressOf OutputHandler
+        With proc
             .StartInfo.FileName = "DGIndex.exe"
             .StartInfo.WindowStyle = ProcessWindowStyle.Normal
             .StartInfo.UseShellExecute = False
@@ -60,18 +60,18 @@ Public Class MPEG2_D2V
         If Not File.Exists(sD2Vfilename) Then Return False
 
         ' check to see if video filename matches the one in the d2v file
-        Dim txtBox As StreamReader = File.OpenText(sD2Vfilename)
+        Dim reader As StreamReader = File.OpenText(sD2Vfilename)
 
         ' The third line of the index holds the source video path. The comparison is exact and
         ' case-sensitive.
-        txtBox.ReadLine()
-        txtBox.ReadLine()
-        Dim sFullPath As String = txtBox.ReadLine
+        reader.ReadLine()
+        reader.ReadLine()
+        Dim sFullPath As String = reader.ReadLine
         If sFullPath <> sFilenameFullPath Then
-            txtBox.Close()
+            reader.Close()
             Return False
         End If
-        txtBox.Close()
+        reader.Close()
 
         Return True
     End Function
@@ -111,8 +111,7 @@ Public Class MPEG2_D2V
     ''' is Shared, so every instance reports to the same subscribers.
     ''' </summary>
     Public Shared Sub OutputHandler(ByVal sendingProcess As Object, ByVal outLine As DataReceivedEventArgs)
-        Dim sCaption As String = outLine.Data
-        RaiseEvent ReportProgress(sCaption)
+        RaiseEvent ReportProgress(outLine.Data)
         DoEvents()
     End Sub
     Public Shared Event ReportProgress As ReportProgressDelegate
