@@ -4,7 +4,7 @@ Public Class AVC_D2V
 
     Private sFilenameFullPath As String
 
-    Public Delegate Sub ReportProgressDelegate(ByVal iValue As String)
+    Public Delegate Sub ReportProgressDelegate(ByVal sValue As String)
 
     ''' <summary>
     ''' Only warns when DGAVCIndex.exe or DGAVCDecode.dll is absent from the current working

@@ -115,5 +115,5 @@ Public Class MPEG2_D2V
         DoEvents()
     End Sub
     Public Shared Event ReportProgress As ReportProgressDelegate
-    Public Delegate Sub ReportProgressDelegate(ByVal iValue As String)
+    Public Delegate Sub ReportProgressDelegate(ByVal sValue As String)
 End Class

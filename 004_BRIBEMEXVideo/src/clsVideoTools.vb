@@ -332,7 +332,7 @@ Partial Public Class ReadFile
     Private WithEvents _MPEG2_D2V As MPEG2_D2V
     Private WithEvents _AVC_D2V As AVC_D2V
 
-    Public Delegate Sub ReportProgressDelegate(ByVal iValue As String)
+    Public Delegate Sub ReportProgressDelegate(ByVal sValue As String)
     ''' <summary>
     ''' Shared, so subscribers receive index-building progress from every instance. Progress from
     ''' _AVC_D2V is not forwarded.
@@ -340,9 +340,9 @@ Partial Public Class ReadFile
     Public Shared Event ReportProgress As ReportProgressDelegate
 
 
-    Private Sub _MPEG2_D2V_ReportProgress(ByVal iValue As String) Handles _MPEG2_D2V.ReportProgress
+    Private Sub _MPEG2_D2V_ReportProgress(ByVal sValue As String) Handles _MPEG2_D2V.ReportProgress
 
-        RaiseEvent ReportProgress(iValue)
+        RaiseEvent ReportProgress(sValue)
         DoEvents()
     End Sub
 
@@ -563,13 +563,13 @@ Partial Public Class ReadFile2
 
     Private WithEvents _MPEG2_D2V As MPEG2_D2V
 
-    Public Delegate Sub ReportProgressDelegate(ByVal iValue As String)
+    Public Delegate Sub ReportProgressDelegate(ByVal sValue As String)
     Public Shared Event ReportProgress As ReportProgressDelegate
 
 
-    Private Sub _MPEG2_D2V_ReportProgress(ByVal iValue As String) Handles _MPEG2_D2V.ReportProgress
+    Private Sub _MPEG2_D2V_ReportProgress(ByVal sValue As String) Handles _MPEG2_D2V.ReportProgress
 
-        RaiseEvent ReportProgress(iValue)
+        RaiseEvent ReportProgress(sValue)
         DoEvents()
     End Sub
 
