@@ -279,16 +279,16 @@ Partial Public Class ReadFile
         End Get
     End Property
     Public Function GetBitmap(ByVal iField As Integer) As Drawing.Bitmap
-        Dim I2, I As Integer
+        Dim iFrameField, iFrame As Integer
         ' Two fields per frame, e.g. field 7 is frame 3, field 1. When progressive, the index is
         ' used directly as the frame.
-        I = iField \ 2
-        I2 = iField Mod 2
+        iFrame = iField \ 2
+        iFrameField = iField Mod 2
 
         If Not _IsInterlaced Then
-            I = iField
+            iFrame = iField
         End If
-        VideoReader.Position = I
+        VideoReader.Position = iFrame
         Dim B As Bitmap = Nothing
         Try
             B = VideoReader.GetBitmap
@@ -306,15 +306,15 @@ Partial Public Class ReadFile
 
                 ' Not is bitwise here: Not 0 = -1 gives 1, and Not 1 = -2 gives 2, which is mapped
                 ' back to 0. This swaps the field parity.
-                I2 = Math.Abs(Not I2)
-                If I2 = 2 Then
-                    I2 = 0
+                iFrameField = Math.Abs(Not iFrameField)
+                If iFrameField = 2 Then
+                    iFrameField = 0
                 End If
             End If
             Dim F As Deinterlace = New Deinterlace(VideoSize.Width, VideoSize.Height)
 
 
-            F.Field = I2
+            F.Field = iFrameField
             B = F.Apply(B)
         End If
 
@@ -517,14 +517,14 @@ Partial Public Class ReadFile2
         End Get
     End Property
     Public Function GetBitmap(ByVal iField As Integer) As Drawing.Bitmap
-        Dim I2, I As Integer
-        I = iField \ 2
-        I2 = iField Mod 2
+        Dim iFrameField, iFrame As Integer
+        iFrame = iField \ 2
+        iFrameField = iField Mod 2
 
         If Not IsInterlaced Then
-            I = iField
+            iFrame = iField
         End If
-        VideoReader.Position = I
+        VideoReader.Position = iFrame
         Dim B As Bitmap = Nothing
         Try
             B = VideoReader.GetBitmap
@@ -539,15 +539,15 @@ Partial Public Class ReadFile2
 
             If IsReverseFieldOrder Then
 
-                I2 = Math.Abs(Not I2)
-                If I2 = 2 Then
-                    I2 = 0
+                iFrameField = Math.Abs(Not iFrameField)
+                If iFrameField = 2 Then
+                    iFrameField = 0
                 End If
             End If
             Dim F As Deinterlace = New Deinterlace(VideoSize.Width, VideoSize.Height)
 
 
-            F.Field = I2
+            F.Field = iFrameField
             B = F.Apply(B)
         End If
 
