@@ -16,10 +16,7 @@ Public Class Utilities
             N = 1
         End If
 
-        If Not N = 0 Then
-            Return True
-        End If
-        Return False
+        Return N <> 0
     End Function
     Public Shared Function IsMediaInfoInstalled() As Boolean
         Dim N As Integer
@@ -44,10 +41,7 @@ Public Class Utilities
             N = 1
         End If
 
-        If Not N = 0 Then
-            Return True
-        End If
-        Return False
+        Return N <> 0
     End Function
     Public Shared Sub InstallAVIsynth()
 

@@ -131,10 +131,7 @@ Partial Public Class ReadFile
     ReadOnly Property IsFileLoaded As Boolean
         Get
             ' Only checks that a reader object exists, not that Open succeeded.
-            If VideoReader Is Nothing Then
-                Return False
-            End If
-            Return True
+            Return VideoReader IsNot Nothing
 
         End Get
     End Property
