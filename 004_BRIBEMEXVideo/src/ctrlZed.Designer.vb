@@ -22,33 +22,33 @@ Partial Class ctrlZed
     'Do not modify it using the code editor.
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
-        Me.zedVelocity = New ZedGraph.ZedGraphControl()
+        Me.zedProjErrors = New ZedGraph.ZedGraphControl()
         Me.SuspendLayout()
         '
-        'zedVelocity
+        'zedProjErrors
         '
-        Me.zedVelocity.Location = New System.Drawing.Point(0, 3)
-        Me.zedVelocity.Name = "zedVelocity"
-        Me.zedVelocity.ScrollGrace = 0.0R
-        Me.zedVelocity.ScrollMaxX = 0.0R
-        Me.zedVelocity.ScrollMaxY = 0.0R
-        Me.zedVelocity.ScrollMaxY2 = 0.0R
-        Me.zedVelocity.ScrollMinX = 0.0R
-        Me.zedVelocity.ScrollMinY = 0.0R
-        Me.zedVelocity.ScrollMinY2 = 0.0R
-        Me.zedVelocity.Size = New System.Drawing.Size(372, 374)
-        Me.zedVelocity.TabIndex = 0
+        Me.zedProjErrors.Location = New System.Drawing.Point(0, 3)
+        Me.zedProjErrors.Name = "zedProjErrors"
+        Me.zedProjErrors.ScrollGrace = 0.0R
+        Me.zedProjErrors.ScrollMaxX = 0.0R
+        Me.zedProjErrors.ScrollMaxY = 0.0R
+        Me.zedProjErrors.ScrollMaxY2 = 0.0R
+        Me.zedProjErrors.ScrollMinX = 0.0R
+        Me.zedProjErrors.ScrollMinY = 0.0R
+        Me.zedProjErrors.ScrollMinY2 = 0.0R
+        Me.zedProjErrors.Size = New System.Drawing.Size(372, 374)
+        Me.zedProjErrors.TabIndex = 0
         '
         'ctrlZed
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
-        Me.Controls.Add(Me.zedVelocity)
+        Me.Controls.Add(Me.zedProjErrors)
         Me.Name = "ctrlZed"
         Me.Size = New System.Drawing.Size(405, 405)
         Me.ResumeLayout(False)
 
     End Sub
-    Friend WithEvents zedVelocity As ZedGraph.ZedGraphControl
+    Friend WithEvents zedProjErrors As ZedGraph.ZedGraphControl
 
 End Class

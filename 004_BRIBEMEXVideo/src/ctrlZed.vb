@@ -5,9 +5,9 @@ Public Class ctrlZed
     ''' points outside this square are not shown.
     ''' </summary>
     Public Sub Reset()
-        zedVelocity.GraphPane.IsFontsScaled = False
+        zedProjErrors.GraphPane.IsFontsScaled = False
 
-        With zedVelocity
+        With zedProjErrors
 
             .GraphPane.XAxis.Scale.MinAuto = False
             .GraphPane.XAxis.Scale.MaxAuto = False
@@ -52,7 +52,7 @@ Public Class ctrlZed
             colour.Add(Color.FromArgb(rnd.Next(0, 255), rnd.Next(0, 255), rnd.Next(0, 255)))
         Next
 
-        With zedVelocity
+        With zedProjErrors
 
             .IsShowPointValues = True
 
@@ -95,12 +95,12 @@ Public Class ctrlZed
     ''' Hovering a point puts its curve's label in the chart title until the next Reset. It returns
     ''' an empty string as the tooltip text.
     ''' </summary>
-    Private Function zedVelocity_PointValueEvent(ByVal sender As ZedGraph.ZedGraphControl, ByVal pane As ZedGraph.GraphPane, ByVal curve As ZedGraph.CurveItem, ByVal iPt As Integer) As String Handles zedVelocity.PointValueEvent
+    Private Function zedProjErrors_PointValueEvent(ByVal sender As ZedGraph.ZedGraphControl, ByVal pane As ZedGraph.GraphPane, ByVal curve As ZedGraph.CurveItem, ByVal iPt As Integer) As String Handles zedProjErrors.PointValueEvent
 
 
-        zedVelocity.GraphPane.Title.Text = curve.Label.Text
+        zedProjErrors.GraphPane.Title.Text = curve.Label.Text
 
-        zedVelocity.Invalidate()
+        zedProjErrors.Invalidate()
 
         Return ""
 
