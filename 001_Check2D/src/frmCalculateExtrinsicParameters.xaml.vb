@@ -131,7 +131,7 @@ Public Class frmCalculateExtrinsicParameters
         If radCrosshairs.IsChecked Then
             MainViewer.MarkerType = clsMarkerConfig.MARKER_TYPE.crosshair
         Else
-            MainViewer.MarkerType = clsMarkerConfig.MARKER_TYPE.Circle
+            MainViewer.MarkerType = clsMarkerConfig.MARKER_TYPE.circle
         End If
     End Sub
 End Class

@@ -56,7 +56,7 @@ Public Class frmCalculateExtrinsicParametersObselete
 
             ' During initialisation only the mode is stored; the panel visibility is left as
             ' declared.
-            If IsCodeGeneratedEvent = True Then Return
+            If IsCodeGeneratedEvent Then Return
 
             ' All three panels share grid row 0, so collapse them all and then show only the one
             ' for the chosen mode.
@@ -173,11 +173,11 @@ Public Class frmCalculateExtrinsicParametersObselete
     End Sub
 
     Private Sub radOption_Checked(sender As Object, e As RoutedEventArgs) Handles radCrosshairs.Checked, radCircle.Checked
-        If IsCodeGeneratedEvent = True Then Return
+        If IsCodeGeneratedEvent Then Return
 
         ' IsChecked is a nullable Boolean, so anything but True selects the round marker.
         If radCrosshairs.IsChecked = True Then
-            Me.MainViewer.MarkerType = Check3Dcore.clsMarkerConfig.MARKER_TYPE.Crosshair
+            Me.MainViewer.MarkerType = Check3Dcore.clsMarkerConfig.MARKER_TYPE.crosshair
         Else
             Me.MainViewer.MarkerType = Check3Dcore.clsMarkerConfig.MARKER_TYPE.circle
         End If
