@@ -101,7 +101,7 @@ Public Class ctrlPlanarPoints
             End If
             Dim i As Integer
             For i = 0 To Entries.Count - 1
-                If Entries(i).IsSelected = True Then
+                If Entries(i).IsSelected Then
                     Return Entries(i).ID
                 End If
             Next
@@ -125,7 +125,7 @@ Public Class ctrlPlanarPoints
             End If
             Dim i As Integer
             For i = 0 To Entries.Count - 1
-                If Entries(i).IsSelected = True Then
+                If Entries(i).IsSelected Then
                     Return i
                 End If
             Next
@@ -141,11 +141,11 @@ Public Class ctrlPlanarPoints
             End If
             Dim o As List(Of ctrlPlanarPointsEntry) = New List(Of ctrlPlanarPointsEntry)
             Dim i As Integer
-            Dim PoE As ctrlPlanarPointsEntry
+            Dim Entry As ctrlPlanarPointsEntry
             For i = 0 To stpContainer.Children.Count - 1
-                PoE = TryCast(stpContainer.Children(i), ctrlPlanarPointsEntry)
-                If PoE IsNot Nothing Then
-                    o.Add(PoE)
+                Entry = TryCast(stpContainer.Children(i), ctrlPlanarPointsEntry)
+                If Entry IsNot Nothing Then
+                    o.Add(Entry)
                 End If
             Next
             Return o
@@ -173,9 +173,7 @@ Public Class ctrlPlanarPoints
             Exit Sub
         End If
         Dim i As Integer
-        Dim o As ctrlPlanarPointsEntry
         For i = 0 To Entries.Count - 1
-            o = TryCast(stpContainer.Children(i), ctrlPlanarPointsEntry)
             ' Deselects every other row, so at most one row stays selected.
             If Entries(i).ID <> ID Then
                 Entries(i).IsSelected = False
