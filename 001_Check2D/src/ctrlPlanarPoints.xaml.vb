@@ -186,7 +186,7 @@ Public Class ctrlPlanarPoints
         _PlanarPointsConfig.UpdateXYZPoint(ID, XYZ)
     End Sub
 
-    Public Event _UseInCalibrationChanged As ctrlPlanarPointsEntry.UseInCalibrationChanged
+    Public Event _UseInCalibrationChanged As ctrlPlanarPointsEntry.UseInCalibrationChangedDelegate
     Private Sub UseInCalibrationChanged(ByVal ID As Integer, ByVal IsUsedInCalibration As Boolean)
         ' The model is updated before the event is raised, so listeners see the new flag in the
         ' config.

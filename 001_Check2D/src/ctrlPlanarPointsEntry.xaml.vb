@@ -9,12 +9,12 @@ Imports System.Windows.Media.Media3D
 Public Class ctrlPlanarPointsEntry
     Public Delegate Sub IDDelegate(ByVal ID As Integer)
     Public Delegate Sub TextBoxChangedDelegate(ByVal ID As Integer, ByVal XYZ As Point3D)
-    Public Delegate Sub UseInCalibrationChanged(ByVal ID As Integer, ByVal IsUsedInCalibration As Boolean)
+    Public Delegate Sub UseInCalibrationChangedDelegate(ByVal ID As Integer, ByVal IsUsedInCalibration As Boolean)
 
     Public Event _DeleteRequested As IDDelegate
     Public Event _SelectionChanged As IDDelegate
     Public Event _TextBoxChanged As TextBoxChangedDelegate
-    Public Event _UseInCalibrationChanged As UseInCalibrationChanged
+    Public Event _UseInCalibrationChanged As UseInCalibrationChangedDelegate
 
     Private IsCodeGeneratedEvent As Boolean
     Private _ID As Integer
