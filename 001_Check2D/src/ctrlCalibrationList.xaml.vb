@@ -29,14 +29,14 @@ Partial Public Class ctrlCalibrationList
             If Calibration.UniqueID <> "" Then Calibrations.Add(Calibration)
         Next
 
-        Dim SortedList = From Ret In Calibrations Order By Ret.DateCreated Descending
+        Dim SortedList = From Calibration In Calibrations Order By Calibration.DateCreated Descending
 
         For i As Integer = 0 To Calibrations.Count - 1
             ' Entries are added in the same order as CalibrationsSorted, so child i always shows
             ' calibration i.
             Me.CalibrationsSorted.Add(SortedList(i))
             Dim ctrl As New ctrlCalibrationListEntryCheck2D(Me.CalibrationsSorted(i))
-            AddHandler ctrl._IsChecked, AddressOf Me.CheckedChanged
+            AddHandler ctrl._Checked, AddressOf Me.CheckedChanged
             Me.stpContainer.Children.Add(ctrl)
         Next
 

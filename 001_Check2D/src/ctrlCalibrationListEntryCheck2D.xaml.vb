@@ -10,7 +10,7 @@ Public Class ctrlCalibrationListEntryCheck2D
     ''' Raised when the box becomes ticked, by the user or by code, so the list can untick the
     ''' other entries. Unticking raises nothing.
     ''' </summary>
-    Public Event _IsChecked(ByVal sender As ctrlCalibrationListEntryCheck2D)
+    Public Event _Checked(ByVal sender As ctrlCalibrationListEntryCheck2D)
 
     Public Sub New(ByVal Calibration As clsCheck2Dcalibration)
         InitializeComponent()
@@ -28,7 +28,7 @@ Public Class ctrlCalibrationListEntryCheck2D
     End Property
 
     Private Sub chkSelect_Checked(sender As Object, e As RoutedEventArgs) Handles chkSelect.Checked
-        RaiseEvent _IsChecked(Me)
+        RaiseEvent _Checked(Me)
     End Sub
 
 End Class
