@@ -61,8 +61,6 @@ Public Class ctrlPlanarPoints
     Private Sub RefreshTable()
         Dim i As Integer
         Dim o As ctrlPlanarPointsEntry
-        Dim XYZ As System.Windows.Media.Media3D.Point3D
-        Dim UV As Point
 
         ' Read before the rows are cleared, because the index comes from the rows about to be
         ' removed.
