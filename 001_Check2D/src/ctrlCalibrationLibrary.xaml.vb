@@ -89,7 +89,7 @@ Public Class ctrlCalibrationLibrary
             Exit Sub
         End If
         Dim CalibrationConfig As clsCalibrationConfig = frmConfig.CalibrationConfig
-        Dim CurrentCalibration As New clsCheck2Dcalibration
+        Dim NewCalibration As New clsCheck2Dcalibration
         ' Only the first camera folder is used; its calib.xml is read back after the wizard
         ' succeeds.
         Dim DirectShowCalibrationFile As String = System.IO.Path.Combine(CalibrationConfig.CameraFolder(0), "calib.xml")
@@ -102,13 +102,13 @@ Public Class ctrlCalibrationLibrary
                                                              clsMode.MODE.C2D)
         frmCalibrateCamera.Owner = MainWindow
         If frmCalibrateCamera.ShowDialog Then
-            CurrentCalibration.Description = frmCalibrateCamera.Description
-            CurrentCalibration.CameraCalibration = frmCalibrateCamera.CurrentCalibration
+            NewCalibration.Description = frmCalibrateCamera.Description
+            NewCalibration.CameraCalibration = frmCalibrateCamera.CurrentCalibration
             frmCalibrateCamera = Nothing
             ' The saved parameters are the ones loaded from calib.xml, which replaces the value
             ' set two lines above.
-            CurrentCalibration.CameraCalibration = clsCameraCalibrationParameters.LoadXML(DirectShowCalibrationFile)
-            CurrentCalibration.SaveXML(CalibrationFolder, "")
+            NewCalibration.CameraCalibration = clsCameraCalibrationParameters.LoadXML(DirectShowCalibrationFile)
+            NewCalibration.SaveXML(CalibrationFolder, "")
             MsgBox("Intrinsic calibration complete.", vbOKOnly, "Success")
             System.GC.Collect()
             CalibrationList.PopulateMe(CalibrationFolder)
