@@ -24,7 +24,7 @@ Class MainWindow
     Dim IsCodeGeneratedEvent As Boolean = True
     Dim CurrentTrial As clsDigitisationSingleTrial
     ''' <summary>
-    ''' Tells _ShortCutkeys_Closing whether to really close the short-cut window or just hide it.
+    ''' Tells _ShortCutKeys_Closing whether to really close the short-cut window or just hide it.
     ''' </summary>
     Dim IsWindowClosing As Boolean = False
 
@@ -68,8 +68,8 @@ Class MainWindow
         ' Must be set before the short-cut window is closed, otherwise its Closing handler cancels
         ' the close and only hides it.
         IsWindowClosing = True
-        If _ShortCutkeys IsNot Nothing Then _ShortCutkeys.Close()
-        _ShortCutkeys = Nothing
+        If _ShortCutKeys IsNot Nothing Then _ShortCutKeys.Close()
+        _ShortCutKeys = Nothing
         ' Settings are saved only here, on window close.
         Check3Dcore.clsSettings.SaveXML()
     End Sub
@@ -252,25 +252,21 @@ Class MainWindow
         End If
 
         'Enable the origin definition
-        If CameraCalibration IsNot Nothing Then
-            OriginDefinition.IsEnabled = True
-        Else
-            OriginDefinition.IsEnabled = False
-        End If
+        OriginDefinition.IsEnabled = CameraCalibration IsNot Nothing
     End Sub
 #End Region
 
 #Region " Short cut keys"
-    Private WithEvents _ShortCutkeys As frmShortCutKeys
+    Private WithEvents _ShortCutKeys As frmShortCutKeys
 
     Private Sub mnuShortCutKeys_Click(sender As Object, e As RoutedEventArgs) Handles mnuShortCutKeys.Click
         ' A new window is made if none exists or the current one is active. Otherwise the hidden
         ' window is shown again.
-        If _ShortCutkeys Is Nothing OrElse _ShortCutkeys.IsActive Then
-            _ShortCutkeys = New frmShortCutKeys()
-            _ShortCutkeys.Topmost = True
+        If _ShortCutKeys Is Nothing OrElse _ShortCutKeys.IsActive Then
+            _ShortCutKeys = New frmShortCutKeys()
+            _ShortCutKeys.Topmost = True
         End If
-        _ShortCutkeys.Show()
+        _ShortCutKeys.Show()
     End Sub
 #End Region
 
@@ -307,11 +303,11 @@ Class MainWindow
         DigitisationPanel.RefreshAnnotations()
     End Sub
 
-    Private Sub _ShortCutkeys_Closing(sender As Object, e As CancelEventArgs) Handles _ShortCutkeys.Closing
+    Private Sub _ShortCutKeys_Closing(sender As Object, e As CancelEventArgs) Handles _ShortCutKeys.Closing
         If Not IsWindowClosing Then
             'Just make the window invisible
             e.Cancel = True
-            _ShortCutkeys.Visibility = Visibility.Hidden
+            _ShortCutKeys.Visibility = Visibility.Hidden
         End If
     End Sub
 #End Region
