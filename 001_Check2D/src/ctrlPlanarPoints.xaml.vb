@@ -61,8 +61,6 @@ Public Class ctrlPlanarPoints
     Private Sub RefreshTable()
         Dim i As Integer
         Dim o As ctrlPlanarPointsEntry
-        Dim XYZ As System.Windows.Media.Media3D.Point3D
-        Dim UV As Point
 
         ' Read before the rows are cleared, because the index comes from the rows about to be
         ' removed.
@@ -101,7 +99,7 @@ Public Class ctrlPlanarPoints
             End If
             Dim i As Integer
             For i = 0 To Entries.Count - 1
-                If Entries(i).IsSelected = True Then
+                If Entries(i).IsSelected Then
                     Return Entries(i).ID
                 End If
             Next
@@ -125,7 +123,7 @@ Public Class ctrlPlanarPoints
             End If
             Dim i As Integer
             For i = 0 To Entries.Count - 1
-                If Entries(i).IsSelected = True Then
+                If Entries(i).IsSelected Then
                     Return i
                 End If
             Next
@@ -141,11 +139,11 @@ Public Class ctrlPlanarPoints
             End If
             Dim o As List(Of ctrlPlanarPointsEntry) = New List(Of ctrlPlanarPointsEntry)
             Dim i As Integer
-            Dim PoE As ctrlPlanarPointsEntry
+            Dim Entry As ctrlPlanarPointsEntry
             For i = 0 To stpContainer.Children.Count - 1
-                PoE = TryCast(stpContainer.Children(i), ctrlPlanarPointsEntry)
-                If PoE IsNot Nothing Then
-                    o.Add(PoE)
+                Entry = TryCast(stpContainer.Children(i), ctrlPlanarPointsEntry)
+                If Entry IsNot Nothing Then
+                    o.Add(Entry)
                 End If
             Next
             Return o
@@ -173,9 +171,7 @@ Public Class ctrlPlanarPoints
             Exit Sub
         End If
         Dim i As Integer
-        Dim o As ctrlPlanarPointsEntry
         For i = 0 To Entries.Count - 1
-            o = TryCast(stpContainer.Children(i), ctrlPlanarPointsEntry)
             ' Deselects every other row, so at most one row stays selected.
             If Entries(i).ID <> ID Then
                 Entries(i).IsSelected = False
@@ -188,7 +184,7 @@ Public Class ctrlPlanarPoints
         _PlanarPointsConfig.UpdateXYZPoint(ID, XYZ)
     End Sub
 
-    Public Event _UseInCalibrationChanged As ctrlPlanarPointsEntry.UseInCalibrationChanged
+    Public Event _UseInCalibrationChanged As ctrlPlanarPointsEntry.UseInCalibrationChangedDelegate
     Private Sub UseInCalibrationChanged(ByVal ID As Integer, ByVal IsUsedInCalibration As Boolean)
         ' The model is updated before the event is raised, so listeners see the new flag in the
         ' config.
