@@ -128,8 +128,8 @@ Public Class ctrlAnalysisInfo
 
 			Dim TrialCount As Integer
 			Dim TrialIndex As Integer
-			LeftCamera.RefreshTrialCountAndTrialIndex(TrialCount, TrialIndex)
-			TrialControl.UpdateMe(TrialCount, TrialIndex)
+			LeftCamera.RefreshTrialCountAndTrialIndex(TrialIndex, TrialCount)
+			TrialControl.UpdateMe(TrialIndex, TrialCount)
 		End If
 
 		RaiseEvent _NewTrialSelected(CameraSide, TrialResultsFilename, FileFolderBrowsers(CameraSide).ImageCount)
@@ -143,12 +143,12 @@ Public Class ctrlAnalysisInfo
 	''' <summary>
 	''' Called when new trial starts loading
 	''' </summary>
-	Public Event _VideoLoading As ctrlFileFolderBrowser.VideoLoadStatedDelegate
+	Public Event _VideoLoading As ctrlFileFolderBrowser.VideoLoadStateDelegate
 
 	''' <summary>
 	''' Called when new trial finishes loading
 	''' </summary>
-	Public Event _VideoLoaded As ctrlFileFolderBrowser.VideoLoadStatedDelegate
+	Public Event _VideoLoaded As ctrlFileFolderBrowser.VideoLoadStateDelegate
 	Private Sub VideoLoaded(Camera As clsAnalysisInfo.CAMERA_SIDE) Handles LeftCamera._VideoLoaded, RightCamera._VideoLoaded
 		RaiseEvent _VideoLoaded(Camera)
 	End Sub

@@ -21,14 +21,14 @@ Public Class ctrlFileFolderBrowser
     End Enum
 
     Public Delegate Sub SelectionChangedDelegate(CameraSide As clsAnalysisInfo.CAMERA_SIDE, TrialResultsFilename As String)
-    Public Delegate Sub VideoLoadStatedDelegate(CameraSide As clsAnalysisInfo.CAMERA_SIDE)
+    Public Delegate Sub VideoLoadStateDelegate(CameraSide As clsAnalysisInfo.CAMERA_SIDE)
 
     ''' <summary>
     ''' Each event passes _CameraSide so one handler can serve both camera panels.
     ''' </summary>
     Public Event _SelectionChanged As SelectionChangedDelegate
-    Public Event _VideoLoading As VideoLoadStatedDelegate
-    Public Event _VideoLoaded As VideoLoadStatedDelegate
+    Public Event _VideoLoading As VideoLoadStateDelegate
+    Public Event _VideoLoaded As VideoLoadStateDelegate
 
     'cine variables
     Private _CineReader As clsMain
