@@ -47,9 +47,9 @@ Public Class ctrlFileFolderBrowser
             ' background.
             txtFileFolderPath.Text = DEFAULT_TEXT
             Select Case value
-                Case 0
+                Case clsAnalysisInfo.CAMERA_SIDE.Left
                     Background = New SolidColorBrush(System.Windows.Media.Colors.Lavender)
-                Case 1
+                Case clsAnalysisInfo.CAMERA_SIDE.Right
                     Background = New SolidColorBrush(System.Windows.Media.Colors.Beige)
             End Select
         End Set
@@ -171,8 +171,7 @@ Public Class ctrlFileFolderBrowser
                     Try
                         ' Files may be Nothing or the index out of range. Any error leaves the
                         ' case and returns Nothing.
-                        Dim image = clsImageUtilities.LoadPhoto(Files(FrameNumber), Nothing)
-                        Return image
+                        Return clsImageUtilities.LoadPhoto(Files(FrameNumber), Nothing)
                     Catch ex As Exception
                         'do nothing
                     End Try
@@ -209,8 +208,7 @@ Public Class ctrlFileFolderBrowser
     Public ReadOnly Property Files As String()
         Get
             Try
-                Dim foundFiles = Directory.GetFiles(CurrentFileFolder, "*." + _FileExtension)
-                Return foundFiles
+                Return Directory.GetFiles(CurrentFileFolder, "*." + _FileExtension)
             Catch ex As Exception
                 ' Any failure gives Nothing, including the placeholder text or a missing folder.
                 ' Callers test for Nothing.
