@@ -107,8 +107,6 @@ Partial Public Class ctrlPointViewerWithZoom : Inherits System.Windows.Controls.
   End Sub
 
   Public Function SaveFrame() As System.Drawing.Bitmap
-    Dim ret As System.Drawing.Bitmap
-
     Dim msg As String
     Dim txfrmOriginal As Transform = cnvMain.LayoutTransform ' Save current layout transform to be restored later
     ' The output matches the canvas at the current zoom, not the source pixel size. At 96 DPI one
@@ -141,8 +139,7 @@ Partial Public Class ctrlPointViewerWithZoom : Inherits System.Windows.Controls.
     ' The bitmap is returned even if the dialog is cancelled.
     If saveFileDialog1.ShowDialog() = True Then image2.Save(saveFileDialog1.FileName, ImageFormat.Bmp)
 
-    ret = image2
-    Return ret
+    Return image2
 
   End Function
   Private Sub AlwaysCanExecute(ByVal sender As Object, ByVal e As Windows.Input.CanExecuteRoutedEventArgs)
@@ -162,12 +159,12 @@ Partial Public Class ctrlPointViewerWithZoom : Inherits System.Windows.Controls.
   End Sub
 
   Public Sub ZoomChange(ByVal IsZoomIn As Boolean)
-    Dim i As Single
-    Dim j As Single
+    Dim FractionX As Single
+    Dim FractionY As Single
 
-    Dim hwndOffset As Single
-    Dim vfrtOffset As Single
-    Dim Mag As Single
+    Dim ScrollOffset As Single
+    Dim CentreX As Single
+    Dim CentreY As Single
 
     Dim cWidth As Single
     Dim cHeight As Single
@@ -175,13 +172,13 @@ Partial Public Class ctrlPointViewerWithZoom : Inherits System.Windows.Controls.
     cWidth = CSng(Zoom * ImageWidth - scrMain.ScrollableWidth)
     cHeight = CSng(Zoom * ImageHeight - scrMain.ScrollableHeight)
 
-    vfrtOffset = CSng((cWidth / 2) + scrMain.HorizontalOffset)
-    Mag = CSng((cHeight / 2) + scrMain.VerticalOffset)
+    CentreX = CSng((cWidth / 2) + scrMain.HorizontalOffset)
+    CentreY = CSng((cHeight / 2) + scrMain.VerticalOffset)
     ' Viewport centre as a fraction of the content. Example: zoom 1, width 1000, viewport 400 and
-    ' offset 300 give a centre of 500, so i = 0.5. At zoom 2 the centre is 1000, so the new offset
-    ' is 800.
-    i = vfrtOffset / (Zoom * ImageWidth)
-    j = Mag / (Zoom * ImageHeight)
+    ' offset 300 give a centre of 500, so FractionX = 0.5. At zoom 2 the centre is 1000, so the new
+    ' offset is 800.
+    FractionX = CentreX / (Zoom * ImageWidth)
+    FractionY = CentreY / (Zoom * ImageHeight)
 
     If IsZoomIn Then
       Zoom = 2 * Zoom
@@ -190,15 +187,15 @@ Partial Public Class ctrlPointViewerWithZoom : Inherits System.Windows.Controls.
     End If
     DoEvents()
 
-    vfrtOffset = CSng(i * (Zoom * ImageWidth))
-    Mag = CSng(j * (Zoom * ImageHeight))
+    CentreX = FractionX * (Zoom * ImageWidth)
+    CentreY = FractionY * (Zoom * ImageHeight)
 
     ' The old viewport size is reused here, because zooming does not change it.
-    hwndOffset = CSng(vfrtOffset - (cWidth / 2))
+    ScrollOffset = CentreX - (cWidth / 2)
     Try
-      scrMain.ScrollToHorizontalOffset(hwndOffset)
-      hwndOffset = CSng(Mag - (cHeight / 2))
-      scrMain.ScrollToVerticalOffset(hwndOffset)
+      scrMain.ScrollToHorizontalOffset(ScrollOffset)
+      ScrollOffset = CentreY - (cHeight / 2)
+      scrMain.ScrollToVerticalOffset(ScrollOffset)
     Catch ex As Exception
 
     End Try
@@ -240,15 +237,15 @@ Partial Public Class ctrlPointViewerWithZoom : Inherits System.Windows.Controls.
 
     Dim cw As Integer
     Dim ch As Integer
-    Dim Mag As Double
+    Dim ScrollOffset As Double
     cw = CInt(scrMain.ScrollableWidth)
     ch = CInt(Zoom * ImageWidth - cw)
-    Mag = StartImagePixel.X * Zoom
+    ScrollOffset = StartImagePixel.X * Zoom
     DoEvents()
     ' Scroll so the top-left corner of the box is at the top-left of the view.
-    scrMain.ScrollToHorizontalOffset(Mag)
-    Mag = StartImagePixel.Y * Zoom
-    scrMain.ScrollToVerticalOffset(Mag)
+    scrMain.ScrollToHorizontalOffset(ScrollOffset)
+    ScrollOffset = StartImagePixel.Y * Zoom
+    scrMain.ScrollToVerticalOffset(ScrollOffset)
   End Sub
 
   Private Sub imgMain_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Input.MouseEventArgs) Handles imgMain.MouseMove
@@ -261,7 +258,7 @@ Partial Public Class ctrlPointViewerWithZoom : Inherits System.Windows.Controls.
     ' The previous drag rectangle is the last child and is replaced on each move. A new one is
     ' added only while the drag runs right and down.
     If e.LeftButton <> 0 Then
-      Dim objUiElement As UIElement = CType(cnvMain.Children(cnvMain.Children.Count - 1), UIElement)
+      Dim objUiElement As UIElement = cnvMain.Children(cnvMain.Children.Count - 1)
 
       Dim objRectangle As System.Windows.Shapes.Rectangle = TryCast(objUiElement, System.Windows.Shapes.Rectangle)
       If Not (objRectangle Is Nothing) Then cnvMain.Children.Remove(objRectangle)
