@@ -48,15 +48,15 @@ Partial Public Class ctrlAssumptionCombination
     ''' error label is written only when ProjError is given, so a model without a result keeps the
     ''' label's default text.
     ''' </summary>
-    Public Sub New(ByVal IsFixCC As Boolean, ByVal IsCalcRad As Boolean, ByVal IsCalcTang As Boolean, Optional ByVal ProjError As Single? = Nothing)
+    Public Sub New(ByVal IsCalcCC As Boolean, ByVal IsCalcRad As Boolean, ByVal IsCalcTang As Boolean, Optional ByVal ProjError As Single? = Nothing)
 
         ' This call is required by the designer.
         InitializeComponent()
-        rectCC.IsTicked = IsFixCC
+        rectCC.IsTicked = IsCalcCC
         rectRadial.IsTicked = IsCalcRad
         rectTang.IsTicked = IsCalcTang
 
-        _AssumptionCombination = New clsAssumptionConfig(IsFixCC, IsCalcRad, IsCalcTang)
+        _AssumptionCombination = New clsAssumptionConfig(IsCalcCC, IsCalcRad, IsCalcTang)
         If ProjError IsNot Nothing Then Me.ProjError = ProjError
     End Sub
 

@@ -257,7 +257,7 @@ Public Class frmCalibrateCamera
             If value Is Nothing Then Exit Property
 
             Me.myHost.Visibility = Windows.Visibility.Visible
-            Dim ImagesContiningCorners(value.Count - 1) As List(Of Point)
+            Dim ProjErrorsOfImages(value.Count - 1) As List(Of Point)
             Dim labels As New List(Of String)
 
             ' UpdateEntry can change thumbnail checks. This flag stops those changes from deleting
@@ -265,12 +265,12 @@ Public Class frmCalibrateCamera
             IsCodeGeneratedEvent = True
             For i = 0 To value.Count - 1 'images captured                       
                 Me.ImageScrollViewer.UpdateEntry(i, value(i), OverallProjectionErrorForAllImages)
-                ImagesContiningCorners(i) = value(i).ProjErrors
+                ProjErrorsOfImages(i) = value(i).ProjErrors
                 labels.Add(Path.GetFileName(value(i).Filename))
 
                 DoEvents()
             Next
-            zedChart.AddPointSeries(ImagesContiningCorners, labels)
+            zedChart.AddPointSeries(ProjErrorsOfImages, labels)
 
             IsCodeGeneratedEvent = False
         End Set
@@ -442,7 +442,7 @@ Public Class frmCalibrateCamera
 
         If f.ShowDialog() = False Then
             Me.Opacity = 1
-            GoTo Label1
+            GoTo EnableButtons
         End If
 
         Me.Opacity = 1
@@ -451,11 +451,11 @@ Public Class frmCalibrateCamera
 
         If AssumptionCombinationIndices Is Nothing OrElse AssumptionCombinationIndices.Count = 0 Then
             MsgBox("No valid combinations selected.", , "Warning")
-            GoTo Label1
+            GoTo EnableButtons
         ElseIf f.MaxIterations Is Nothing Then
             Exit Sub
         ElseIf f.MaxIterations < 15 Then
-            If MsgBox("Maximum number of iterations is very low.  Converged solution might not be reached." & vbNewLine & vbNewLine & "Are you sure you want to continue?", MsgBoxStyle.YesNo, "Warning!") = MsgBoxResult.No Then GoTo Label1
+            If MsgBox("Maximum number of iterations is very low.  Converged solution might not be reached." & vbNewLine & vbNewLine & "Are you sure you want to continue?", MsgBoxStyle.YesNo, "Warning!") = MsgBoxResult.No Then GoTo EnableButtons
         End If
 
 
@@ -550,7 +550,7 @@ Public Class frmCalibrateCamera
         LoadCameraModel()
         '***********
 
-Label1:
+EnableButtons:
         cmdExtractCorners.IsEnabled = True
         Me.cmdVisualiseCoverage2D.IsEnabled = True
         ' 3D coverage and OK need a solved model for the combination shown.
@@ -596,7 +596,7 @@ Label1:
 #End Region
 
 #Region "Assumptions"
-    Private Sub chkIsFixPrincipalPoint_Checked(sender As Object, e As RoutedEventArgs) Handles chkIsCalculateTangentialDistortions.Unchecked, chkIsCalculateTangentialDistortions.Checked, chkIsCalculateRadialDistortions.Unchecked, chkIsCalculateRadialDistortions.Checked, chkIsCalcPrincipalPoint.Unchecked, chkIsCalcPrincipalPoint.Checked
+    Private Sub chkAssumptions_CheckedChanged(sender As Object, e As RoutedEventArgs) Handles chkIsCalculateTangentialDistortions.Unchecked, chkIsCalculateTangentialDistortions.Checked, chkIsCalculateRadialDistortions.Unchecked, chkIsCalculateRadialDistortions.Checked, chkIsCalcPrincipalPoint.Unchecked, chkIsCalcPrincipalPoint.Checked
         ' Code-driven changes, such as in the constructor or the results setter, must not reload
         ' the model.
         If IsCodeGeneratedEvent = True Then Exit Sub
