@@ -10,7 +10,7 @@ Class ctrlVisualiseCoverage
         Set(ByVal value As System.Windows.Media.Imaging.BitmapSource)
 
             Dim VideoSize As New Windows.Size(600, 600)
-            Dim lngZoom As Single
+            Dim FitZoom As Single
 
 
             ' A null image keeps the previous Zoom and size but still clears the source.
@@ -18,13 +18,13 @@ Class ctrlVisualiseCoverage
                 ' Scale that fits the image inside the 600 x 600 view, less a 20 px margin,
                 ' keeping its aspect ratio. For a 1280 x 960 image, 580/1280 = 0.453 beats 580/960
                 ' = 0.604, so it shows at 580 x 435.
-                lngZoom = (VideoSize.Width - 20) / value.PixelWidth
+                FitZoom = (VideoSize.Width - 20) / value.PixelWidth
 
-                If (VideoSize.Height - 20) / value.PixelHeight < lngZoom Then
-                    lngZoom = (VideoSize.Height - 20) / value.PixelHeight
+                If (VideoSize.Height - 20) / value.PixelHeight < FitZoom Then
+                    FitZoom = (VideoSize.Height - 20) / value.PixelHeight
                 End If
 
-                Zoom = lngZoom
+                Zoom = FitZoom
 
                 imgMain.Width = Zoom * value.PixelWidth
                 imgMain.Height = Zoom * value.PixelHeight
