@@ -29,8 +29,7 @@ Class ctrlMarker
         Get
             ' Builds a new MARKER from the controls on every read. The ID is the one from the last
             ' Set.
-            Dim NewMarker As New clsMarkerConfig.MARKER(_ID, _Name, _Type, _Size(0), _Size(1), ColourSelection.ColorName)
-            Return NewMarker
+            Return New clsMarkerConfig.MARKER(_ID, _Name, _Type, _Size(0), _Size(1), ColourSelection.ColorName)
         End Get
     End Property
 

@@ -252,10 +252,10 @@ Partial Public Class frmCalibrateStereo
     End Sub
 
     Private Sub cmdCancel_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles cmdCancel.Click
-        Dim result As Boolean? = CBool(MsgBox("Are you sure you want to cancel this calibration?",
+        Dim result As Boolean? = MsgBox("Are you sure you want to cancel this calibration?",
                                    MsgBoxStyle.YesNo,
                                    "Warning") =
-                                   MsgBoxResult.Yes)
+                                   MsgBoxResult.Yes
 
 
         If result = True Then
