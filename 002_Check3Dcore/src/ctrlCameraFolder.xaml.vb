@@ -39,7 +39,7 @@ Public Class ctrlCameraFolder
         ' of jpgs in a directory.
         Dim nFiles(If(_Mode = clsMode.MODE.C2D, 0, 1)) As Integer
 
-        Dim FilesJpgs() As String
+        Dim FoundFiles() As String
         ' Stops at the first folder that fails; each failure shows its own message box and returns
         ' False.
         For i As Integer = 0 To nFiles.Length - 1
@@ -51,8 +51,8 @@ Public Class ctrlCameraFolder
 
             ' The extension is passed without a dot, e.g. "avi" gives the pattern "*.avi". This
             ' uses the argument, not the extension kept by RefreshFileCount.
-            FilesJpgs = System.IO.Directory.GetFiles(Me(i), "*." & fileExtension)
-            If FilesJpgs IsNot Nothing Then nFiles(i) = FilesJpgs.Count
+            FoundFiles = System.IO.Directory.GetFiles(Me(i), "*." & fileExtension)
+            If FoundFiles IsNot Nothing Then nFiles(i) = FoundFiles.Count
 
             'make sure we have enough images
             If nFiles(i) < 5 Then
@@ -146,9 +146,9 @@ Public Class ctrlCameraFolder
     Public Sub RefreshFileCount(ByVal CameraIndex As Integer, Optional ByVal FileExtension As String = "")
         If FileExtension = "" Then FileExtension = _FileExtension Else _FileExtension = FileExtension
         Try
-            Dim FilesJpeg() As String
-            FilesJpeg = System.IO.Directory.GetFiles(Me(CameraIndex), "*." & FileExtension)
-            FileCountLabels(CameraIndex).Content = FilesJpeg.Count() & " files"
+            Dim FoundFiles() As String
+            FoundFiles = System.IO.Directory.GetFiles(Me(CameraIndex), "*." & FileExtension)
+            FileCountLabels(CameraIndex).Content = FoundFiles.Count() & " files"
         Catch ex As Exception
             FileCountLabels(CameraIndex).Content = "0 files"
         End Try

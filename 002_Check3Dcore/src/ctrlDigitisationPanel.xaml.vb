@@ -232,14 +232,14 @@ Public Class ctrlDigitisationPanel
     Private Sub ctrlDigitisationPanel_KeyDown(sender As Object, e As System.Windows.Input.KeyEventArgs) Handles Me.KeyDown
         ' No marker has been chosen yet, so there is no size to change.
         If _CurrentMarker.ID = 0 Then Exit Sub
-        Dim x As Single = 0
+        Dim SizeChange As Single = 0
         If e.Key = Key.A Then
-            x = 1
+            SizeChange = 1
         ElseIf e.Key = Key.Z Then
-            x = -1
+            SizeChange = -1
         End If
-        If x <> 0 Then
-            _CurrentMarker.MarkerSize(_CameraSide) = _CurrentMarker.MarkerSize(_CameraSide) + x
+        If SizeChange <> 0 Then
+            _CurrentMarker.MarkerSize(_CameraSide) = _CurrentMarker.MarkerSize(_CameraSide) + SizeChange
             _CurrentMarkerTemplate.UpdateMarker(_CurrentMarker)
             _CurrentMarkerTemplate.SaveXML()
             RefreshAnnotations()

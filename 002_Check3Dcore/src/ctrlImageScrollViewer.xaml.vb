@@ -1,7 +1,7 @@
 Imports System.Windows.Controls
 
 ''' <summary>
-''' Interaction logic for countrlImageScrollViewer
+''' Interaction logic for ctrlImageScrollViewer
 ''' 
 ''' this control is simply a scroll-view filled with ctrlDisplayImageData entries which each show an image with the corners displayed
 ''' </summary>

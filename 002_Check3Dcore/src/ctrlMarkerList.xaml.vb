@@ -70,8 +70,8 @@ Partial Public Class ctrlMarkerList
 
         ' The handler is already attached, so checking the first button raises
         ' _RadioButtonCheckedChanged during PopulateMe.
-        Dim a As System.Windows.Controls.RadioButton = CType(stpContainer.Children(0), System.Windows.Controls.RadioButton)
-        a.IsChecked = True
+        Dim FirstButton As System.Windows.Controls.RadioButton = CType(stpContainer.Children(0), System.Windows.Controls.RadioButton)
+        FirstButton.IsChecked = True
     End Sub
 
     Private Sub rad_Checked(sender As Object, e As RoutedEventArgs)
@@ -95,8 +95,8 @@ Partial Public Class ctrlMarkerList
         Set(value As Integer?)
             If Not value.HasValue Then Exit Property
             ' value must be a valid child index.
-            Dim a As System.Windows.Controls.RadioButton = CType(stpContainer.Children(value.Value), System.Windows.Controls.RadioButton)
-            a.IsChecked = True
+            Dim SelectedButton As System.Windows.Controls.RadioButton = CType(stpContainer.Children(value.Value), System.Windows.Controls.RadioButton)
+            SelectedButton.IsChecked = True
         End Set
     End Property
 

@@ -24,10 +24,10 @@ Public Class frmAccuracyAssessment
         IsCodeGeneratedEvent = False
 
         ' Only files directly in each folder are picked up, not those in subfolders.
-        Dim doneList As String() = System.IO.Directory.GetFiles(Folder0, "*." & extension, System.IO.SearchOption.TopDirectoryOnly)
-        Dim needsCheckingList As String() = System.IO.Directory.GetFiles(Folder1, "*." & extension, System.IO.SearchOption.TopDirectoryOnly)
+        Dim Files0 As String() = System.IO.Directory.GetFiles(Folder0, "*." & extension, System.IO.SearchOption.TopDirectoryOnly)
+        Dim Files1 As String() = System.IO.Directory.GetFiles(Folder1, "*." & extension, System.IO.SearchOption.TopDirectoryOnly)
 
-        _Accuracy = New clsAccuracyCheckerboard(SquareSize, SquareCount, StereoCalib, doneList.ToList, needsCheckingList.ToList)
+        _Accuracy = New clsAccuracyCheckerboard(SquareSize, SquareCount, StereoCalib, Files0.ToList, Files1.ToList)
     End Sub
 
     Private Sub cmdSolve_Click(sender As Object, e As System.Windows.RoutedEventArgs) Handles cmdSolve.Click
