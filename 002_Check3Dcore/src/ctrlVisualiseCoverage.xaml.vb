@@ -14,7 +14,7 @@ Class ctrlVisualiseCoverage
 
 
             ' A null image keeps the previous Zoom and size but still clears the source.
-            If value Is Nothing = False Then
+            If value IsNot Nothing Then
                 ' Scale that fits the image inside the 600 x 600 view, less a 20 px margin,
                 ' keeping its aspect ratio. For a 1280 x 960 image, 580/1280 = 0.453 beats 580/960
                 ' = 0.604, so it shows at 580 x 435.

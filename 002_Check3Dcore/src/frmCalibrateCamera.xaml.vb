@@ -155,12 +155,12 @@ Public Class frmCalibrateCamera
 
         Me.Status = "Images loaded."
 
-        If cal Is Nothing = True Then
+        If cal Is Nothing Then
             Me.cmdExtractCorners.IsEnabled = True
         Else
             Me.cmdVisualiseCoverage2D.IsEnabled = True
 
-            If cal.OptimumModel Is Nothing = False Then
+            If cal.OptimumModel IsNot Nothing Then
                 Me.cmdVisualiseCoverage3D.IsEnabled = True
             End If
 
@@ -220,7 +220,7 @@ Public Class frmCalibrateCamera
 
         ' Corners are drawn only on the unrectified photo, the image they were extracted from.
         If Me.chkShowCorners.IsChecked = True AndAlso Me.chkRectifyImage.IsChecked = False Then
-            If cal.Models(CurrentAssumptionIndex) Is Nothing = False AndAlso ImageData Is Nothing = False AndAlso ImageData(CurrentImageIndex) Is Nothing = False AndAlso cal.Models(CurrentAssumptionIndex).ModelCorners Is Nothing = False Then
+            If cal.Models(CurrentAssumptionIndex) IsNot Nothing AndAlso ImageData IsNot Nothing AndAlso ImageData(CurrentImageIndex) IsNot Nothing AndAlso cal.Models(CurrentAssumptionIndex).ModelCorners IsNot Nothing Then
                 Me.PointViewer.PopulatePoints(ImageData(CurrentImageIndex).ExtractedCorners, cal.Models(CurrentAssumptionIndex).ModelCorners(CurrentImageIndex)) 'Use extrinsic matrix
             Else
                 Me.PointViewer.PopulatePoints(ImageData(CurrentImageIndex).ExtractedCorners, Nothing)
@@ -287,7 +287,7 @@ Public Class frmCalibrateCamera
         If IsCodeGeneratedEvent Then Exit Sub
         Status = "Selection changed - solutions deleted"
         Me.cmdOK.IsEnabled = False
-        If cal Is Nothing = False Then cal.ClearAllModels()
+        If cal IsNot Nothing Then cal.ClearAllModels()
     End Sub
 #End Region
 
@@ -355,7 +355,7 @@ Public Class frmCalibrateCamera
         ' stays Nothing.
         For i = 0 To files.Count - 1
             image = clsImageUtilities.LoadBitmapImage(files(i), 0)
-            If image Is Nothing = False Then Exit For
+            If image IsNot Nothing Then Exit For
         Next
 
         Me.Opacity = 0.5
@@ -413,7 +413,7 @@ Public Class frmCalibrateCamera
         Me.cmdCancel.IsEnabled = True
     End Sub
     Private Sub cmdAbort_Click(sender As Object, e As RoutedEventArgs) Handles cmdAbort.Click
-        If cal Is Nothing = False Then
+        If cal IsNot Nothing Then
             cal.RequestAbortExtractCorner()
         End If
     End Sub
@@ -541,7 +541,7 @@ Public Class frmCalibrateCamera
         Me.cmdVisualiseCoverage2D.IsEnabled = True
 
 
-        If AssumptionCombinationIndices Is Nothing = False AndAlso AssumptionCombinationIndices.Count > 0 Then
+        If AssumptionCombinationIndices IsNot Nothing AndAlso AssumptionCombinationIndices.Count > 0 Then
             ' The first solved combination is shown; it drives the checkboxes and the model
             ' displayed.
             CurrentAssumptionIndex = AssumptionCombinationIndices(0)
@@ -567,11 +567,11 @@ EnableButtons:
         Me.stpOptions.IsEnabled = True
         Me.zedChart.Reset()
 
-        If CM Is Nothing = False Then
+        If CM IsNot Nothing Then
             Me.cmdVisualiseCoverage3D.IsEnabled = True
             Me.ParameterSummary.PopulateMe(CM.fc, CM.cc, CM.kc, CM.projError, cal.NumberOfImagesCaptured, cal.NumberOfImagesWhereCornersFound, cal.indicesToExclude.Count)
 
-            If CM.ImageData Is Nothing = False Then
+            If CM.ImageData IsNot Nothing Then
                 Me.ImageData = CM.ImageData
                 Me.CalibrationResultsForEachImage(CM.projError) = ImageData
             End If
