@@ -127,7 +127,7 @@ Partial Public Class ctrlPointViewerWithZoom : Inherits System.Windows.Controls.
     ' Image.FromStream needs the stream to stay open while the bitmap is in use, so mem is not
     ' disposed. Saving left it at the end, so it is read back from the start.
     mem.Position = 0
-    Dim image2 As System.Drawing.Bitmap = CType(System.Drawing.Image.FromStream(mem), System.Drawing.Bitmap)
+    Dim FrameBitmap As System.Drawing.Bitmap = CType(System.Drawing.Image.FromStream(mem), System.Drawing.Bitmap)
 
     'File write section
     Dim saveFileDialog1 As New Microsoft.Win32.SaveFileDialog()
@@ -137,9 +137,9 @@ Partial Public Class ctrlPointViewerWithZoom : Inherits System.Windows.Controls.
 
 
     ' The bitmap is returned even if the dialog is cancelled.
-    If saveFileDialog1.ShowDialog() = True Then image2.Save(saveFileDialog1.FileName, ImageFormat.Bmp)
+    If saveFileDialog1.ShowDialog() = True Then FrameBitmap.Save(saveFileDialog1.FileName, ImageFormat.Bmp)
 
-    Return image2
+    Return FrameBitmap
 
   End Function
   Private Sub AlwaysCanExecute(ByVal sender As Object, ByVal e As Windows.Input.CanExecuteRoutedEventArgs)
