@@ -155,12 +155,12 @@ Public Class frmCalibrateCamera
 
         Me.Status = "Images loaded."
 
-        If cal Is Nothing = True Then
+        If cal Is Nothing Then
             Me.cmdExtractCorners.IsEnabled = True
         Else
             Me.cmdVisualiseCoverage2D.IsEnabled = True
 
-            If cal.OptimumModel Is Nothing = False Then
+            If cal.OptimumModel IsNot Nothing Then
                 Me.cmdVisualiseCoverage3D.IsEnabled = True
             End If
 
@@ -220,7 +220,7 @@ Public Class frmCalibrateCamera
 
         ' Corners are drawn only on the unrectified photo, the image they were extracted from.
         If Me.chkShowCorners.IsChecked = True AndAlso Me.chkRectifyImage.IsChecked = False Then
-            If cal.Models(CurrentAssumptionIndex) Is Nothing = False AndAlso ImageData Is Nothing = False AndAlso ImageData(CurrentImageIndex) Is Nothing = False AndAlso cal.Models(CurrentAssumptionIndex).ModelCorners Is Nothing = False Then
+            If cal.Models(CurrentAssumptionIndex) IsNot Nothing AndAlso ImageData IsNot Nothing AndAlso ImageData(CurrentImageIndex) IsNot Nothing AndAlso cal.Models(CurrentAssumptionIndex).ModelCorners IsNot Nothing Then
                 Me.PointViewer.PopulatePoints(ImageData(CurrentImageIndex).ExtractedCorners, cal.Models(CurrentAssumptionIndex).ModelCorners(CurrentImageIndex)) 'Use extrinsic matrix
             Else
                 Me.PointViewer.PopulatePoints(ImageData(CurrentImageIndex).ExtractedCorners, Nothing)
@@ -257,7 +257,7 @@ Public Class frmCalibrateCamera
             If value Is Nothing Then Exit Property
 
             Me.myHost.Visibility = Windows.Visibility.Visible
-            Dim ImagesContiningCorners(value.Count - 1) As List(Of Point)
+            Dim ProjErrorsOfImages(value.Count - 1) As List(Of Point)
             Dim labels As New List(Of String)
 
             ' UpdateEntry can change thumbnail checks. This flag stops those changes from deleting
@@ -265,12 +265,12 @@ Public Class frmCalibrateCamera
             IsCodeGeneratedEvent = True
             For i = 0 To value.Count - 1 'images captured                       
                 Me.ImageScrollViewer.UpdateEntry(i, value(i), OverallProjectionErrorForAllImages)
-                ImagesContiningCorners(i) = value(i).ProjErrors
+                ProjErrorsOfImages(i) = value(i).ProjErrors
                 labels.Add(Path.GetFileName(value(i).Filename))
 
                 DoEvents()
             Next
-            zedChart.AddPointSeries(ImagesContiningCorners, labels)
+            zedChart.AddPointSeries(ProjErrorsOfImages, labels)
 
             IsCodeGeneratedEvent = False
         End Set
@@ -287,7 +287,7 @@ Public Class frmCalibrateCamera
         If IsCodeGeneratedEvent Then Exit Sub
         Status = "Selection changed - solutions deleted"
         Me.cmdOK.IsEnabled = False
-        If cal Is Nothing = False Then cal.ClearAllModels()
+        If cal IsNot Nothing Then cal.ClearAllModels()
     End Sub
 #End Region
 
@@ -355,7 +355,7 @@ Public Class frmCalibrateCamera
         ' stays Nothing.
         For i = 0 To files.Count - 1
             image = clsImageUtilities.LoadBitmapImage(files(i), 0)
-            If image Is Nothing = False Then Exit For
+            If image IsNot Nothing Then Exit For
         Next
 
         Me.Opacity = 0.5
@@ -413,7 +413,7 @@ Public Class frmCalibrateCamera
         Me.cmdCancel.IsEnabled = True
     End Sub
     Private Sub cmdAbort_Click(sender As Object, e As RoutedEventArgs) Handles cmdAbort.Click
-        If cal Is Nothing = False Then
+        If cal IsNot Nothing Then
             cal.RequestAbortExtractCorner()
         End If
     End Sub
@@ -442,7 +442,7 @@ Public Class frmCalibrateCamera
 
         If f.ShowDialog() = False Then
             Me.Opacity = 1
-            GoTo Label1
+            GoTo EnableButtons
         End If
 
         Me.Opacity = 1
@@ -451,11 +451,11 @@ Public Class frmCalibrateCamera
 
         If AssumptionCombinationIndices Is Nothing OrElse AssumptionCombinationIndices.Count = 0 Then
             MsgBox("No valid combinations selected.", , "Warning")
-            GoTo Label1
+            GoTo EnableButtons
         ElseIf f.MaxIterations Is Nothing Then
             Exit Sub
         ElseIf f.MaxIterations < 15 Then
-            If MsgBox("Maximum number of iterations is very low.  Converged solution might not be reached." & vbNewLine & vbNewLine & "Are you sure you want to continue?", MsgBoxStyle.YesNo, "Warning!") = MsgBoxResult.No Then GoTo Label1
+            If MsgBox("Maximum number of iterations is very low.  Converged solution might not be reached." & vbNewLine & vbNewLine & "Are you sure you want to continue?", MsgBoxStyle.YesNo, "Warning!") = MsgBoxResult.No Then GoTo EnableButtons
         End If
 
 
@@ -541,7 +541,7 @@ Public Class frmCalibrateCamera
         Me.cmdVisualiseCoverage2D.IsEnabled = True
 
 
-        If AssumptionCombinationIndices Is Nothing = False AndAlso AssumptionCombinationIndices.Count > 0 Then
+        If AssumptionCombinationIndices IsNot Nothing AndAlso AssumptionCombinationIndices.Count > 0 Then
             ' The first solved combination is shown; it drives the checkboxes and the model
             ' displayed.
             CurrentAssumptionIndex = AssumptionCombinationIndices(0)
@@ -550,7 +550,7 @@ Public Class frmCalibrateCamera
         LoadCameraModel()
         '***********
 
-Label1:
+EnableButtons:
         cmdExtractCorners.IsEnabled = True
         Me.cmdVisualiseCoverage2D.IsEnabled = True
         ' 3D coverage and OK need a solved model for the combination shown.
@@ -567,11 +567,11 @@ Label1:
         Me.stpOptions.IsEnabled = True
         Me.zedChart.Reset()
 
-        If CM Is Nothing = False Then
+        If CM IsNot Nothing Then
             Me.cmdVisualiseCoverage3D.IsEnabled = True
             Me.ParameterSummary.PopulateMe(CM.fc, CM.cc, CM.kc, CM.projError, cal.NumberOfImagesCaptured, cal.NumberOfImagesWhereCornersFound, cal.indicesToExclude.Count)
 
-            If CM.ImageData Is Nothing = False Then
+            If CM.ImageData IsNot Nothing Then
                 Me.ImageData = CM.ImageData
                 Me.CalibrationResultsForEachImage(CM.projError) = ImageData
             End If
@@ -596,7 +596,7 @@ Label1:
 #End Region
 
 #Region "Assumptions"
-    Private Sub chkIsFixPrincipalPoint_Checked(sender As Object, e As RoutedEventArgs) Handles chkIsCalculateTangentialDistortions.Unchecked, chkIsCalculateTangentialDistortions.Checked, chkIsCalculateRadialDistortions.Unchecked, chkIsCalculateRadialDistortions.Checked, chkIsCalcPrincipalPoint.Unchecked, chkIsCalcPrincipalPoint.Checked
+    Private Sub chkAssumptions_CheckedChanged(sender As Object, e As RoutedEventArgs) Handles chkIsCalculateTangentialDistortions.Unchecked, chkIsCalculateTangentialDistortions.Checked, chkIsCalculateRadialDistortions.Unchecked, chkIsCalculateRadialDistortions.Checked, chkIsCalcPrincipalPoint.Unchecked, chkIsCalcPrincipalPoint.Checked
         ' Code-driven changes, such as in the constructor or the results setter, must not reload
         ' the model.
         If IsCodeGeneratedEvent = True Then Exit Sub
