@@ -80,7 +80,7 @@ Public Class clsMatrixHelper
     ''' hold the offset. Rows and columns 1-3 hold the rotation, transposed back to column-vector
     ''' form.
     ''' </summary>
-    Public Shared Function Matrix4x4FromMarix3D(ByVal input As Matrix3D) As Matrix(Of Double)
+    Public Shared Function Matrix4x4FromMatrix3D(ByVal input As Matrix3D) As Matrix(Of Double)
 
         Dim m As New Matrix(Of Double)(4, 4)
 
@@ -110,7 +110,7 @@ Public Class clsMatrixHelper
     End Function
 
     ''' <summary>
-    ''' Reverses Matrix4x4FromMarix3D. Row 0 of the input is not read.
+    ''' Reverses Matrix4x4FromMatrix3D. Row 0 of the input is not read.
     ''' </summary>
     Public Shared Function Matrix3DFromMatrix4x4(ByVal input As Matrix(Of Double)) As Matrix3D
         Dim _3DMatrix As New Matrix3D()
@@ -180,7 +180,7 @@ Public Class clsMatrixHelper
     ''' Multiplies the column (1,x,y,z) by the matrix and drops row 0 without dividing by it.
     ''' Example: identity rotation, offset (5,0,0) and point (1,2,3) give (6,2,3).
     ''' </summary>
-    Public Shared Function Muliply4x4byPoint3D(ByVal matrix As Matrix(Of Double), ByVal point As Media3D.Point3D) As Media3D.Point3D
+    Public Shared Function Multiply4x4byPoint3D(ByVal matrix As Matrix(Of Double), ByVal point As Media3D.Point3D) As Media3D.Point3D
 
         Dim v As New Matrix(Of Double)(4, 1)
         v.Data(0, 0) = 1
@@ -189,8 +189,7 @@ Public Class clsMatrixHelper
         v.Data(3, 0) = point.Z
 
         Dim result As Matrix(Of Double) = matrix * v
-        Dim r As New Media3D.Point3D(result.Data(1, 0), result.Data(2, 0), result.Data(3, 0))
-        Return r
+        Return New Media3D.Point3D(result.Data(1, 0), result.Data(2, 0), result.Data(3, 0))
 
     End Function
 
