@@ -47,8 +47,8 @@ Partial Public Class clsExtractCorners
             Dim pointListCopy As New List(Of System.Windows.Point)
 
             ' Copied into WPF Points in the order the finder returned them.
-            For iter2 As Integer = 0 To corners.Count - 1
-                pointListCopy.Add(New System.Windows.Point(corners(iter2).X, corners(iter2).Y))
+            For i As Integer = 0 To corners.Count - 1
+                pointListCopy.Add(New System.Windows.Point(corners(i).X, corners(i).Y))
             Next
 
 
@@ -115,14 +115,14 @@ Partial Public Class clsExtractCorners
         verticalPosition.Add(_points(0))
         verticalPosition.Add(_points(PtCount - 1))
         ' Distance from the image origin, the top-left pixel.
-        For iter22 As Integer = 0 To 1
+        For i As Integer = 0 To 1
             'The order is based on the origin being in the upper left hand corner
-            vertMag.Add(Math.Sqrt(verticalPosition(iter22).X ^ 2 + verticalPosition(iter22).Y ^ 2))
+            vertMag.Add(Math.Sqrt(verticalPosition(i).X ^ 2 + verticalPosition(i).Y ^ 2))
         Next
         'ASSUMING ANTICLOCKWISE AND GETTING THE ANTICLOCKWISE ORIGIN INDEX
-        Dim _points3() As Drawing.PointF
+        Dim reorderedPoints() As Drawing.PointF
         ' A copy, so reversing it leaves _points unchanged.
-        _points3 = _points.Clone
+        reorderedPoints = _points.Clone
         ' IndexOf finds the first minimum, so equal distances keep the original order.
         If vertMag.IndexOf(vertMag.Min) = 0 Then
 
@@ -136,10 +136,10 @@ Partial Public Class clsExtractCorners
 
         If tempIndexOrigin = 1 Then
 
-            Dim temppoints3 As List(Of Drawing.PointF) = New List(Of Drawing.PointF)
-            temppoints3 = _points3.ToList
-            temppoints3.Reverse()
-            _points3 = temppoints3.ToArray
+            Dim reversedPoints As List(Of Drawing.PointF) = New List(Of Drawing.PointF)
+            reversedPoints = reorderedPoints.ToList
+            reversedPoints.Reverse()
+            reorderedPoints = reversedPoints.ToArray
 
 
         End If
@@ -185,35 +185,35 @@ Partial Public Class clsExtractCorners
         Catch ex As Exception
 
         End Try
-        For iter222 As Integer = 0 To 1
+        For i As Integer = 0 To 1
             'The order is based on the origin being in the upper left hand corner
-            horizMag.Add(Math.Sqrt(horizontalPosition(iter222).X ^ 2 + horizontalPosition(iter222).Y ^ 2))
+            horizMag.Add(Math.Sqrt(horizontalPosition(i).X ^ 2 + horizontalPosition(i).Y ^ 2))
         Next
 
         ' Order kept when point 0 is already nearer the origin or the tilt is under 45
         ' degrees; a NaN angle fails the 45-degree test.
         If (horizMag.IndexOf(horizMag.Min) = 0) OrElse Math.Abs(angleyaxis) < 45 Then
 
-            Return _points3
+            Return reorderedPoints
 
         ElseIf horizMag.IndexOf(horizMag.Min) = 1 Then
 
-            Dim tempY, tempX As Integer
+            Dim outputIndex, inputIndex As Integer
 
-            tempY = -1
-            For iter2222 As Integer = 1 To SquareCount - 1
-                For iter22222 As Integer = 1 To SquareCount - 1
-                    tempY += 1
+            outputIndex = -1
+            For row As Integer = 1 To SquareCount - 1
+                For column As Integer = 1 To SquareCount - 1
+                    outputIndex += 1
                     ' Rotates an n x n grid, n = SquareCount - 1: output r*n + c takes input r
                     ' + n*(n-1-c), so with n = 3 outputs 0, 1, 2 take inputs 6, 3, 0. Reads
                     ' from _points, so the reversal above does not apply here.
-                    tempX = iter2222 - 1 + (SquareCount - 1) * ((SquareCount - iter22222) - 1)
-                    _points3(tempY) = _points(tempX)
+                    inputIndex = row - 1 + (SquareCount - 1) * ((SquareCount - column) - 1)
+                    reorderedPoints(outputIndex) = _points(inputIndex)
 
                 Next
 
             Next
-            Return _points3
+            Return reorderedPoints
 
         Else : MsgBox("Please report error code -0009")
             Return Nothing
