@@ -228,9 +228,7 @@ Partial Public Class clsCameraCalibrationParameters
 
     Function GetExtrinsicParams(imagePoints() As Drawing.PointF, ModelIndex As Integer) As ExtrinsicCameraParameters
 
-        Dim _extrinsicParams As ExtrinsicCameraParameters = CameraCalibration.FindExtrinsicCameraParams2(Me.ObjPoints, imagePoints, Me.Models(ModelIndex).IntrinsicParams)
-
-        Return _extrinsicParams
+        Return CameraCalibration.FindExtrinsicCameraParams2(Me.ObjPoints, imagePoints, Me.Models(ModelIndex).IntrinsicParams)
 
     End Function
 
@@ -296,9 +294,6 @@ Partial Public Class clsCameraCalibrationParameters
             Return Nothing
         End If
 
-        Dim sw As New Stopwatch
-        sw.Start()
-
         Dim _imgCol As New Emgu.CV.Image(Of Rgb, Byte)(bitmapInput)
         Dim _imgColUD As Emgu.CV.Image(Of Rgb, Byte) = Models(AssumptionIndex).IntrinsicParams.Undistort(_imgCol)
 
@@ -315,11 +310,7 @@ Partial Public Class clsCameraCalibrationParameters
 
     Private Function IsEastWest(_pointLocation As PointLocation) As Boolean
 
-        If _pointLocation = PointLocation.East OrElse _pointLocation = PointLocation.West Then
-            Return True
-        End If
-
-        Return False
+        Return _pointLocation = PointLocation.East OrElse _pointLocation = PointLocation.West
 
     End Function
 
@@ -331,7 +322,7 @@ Partial Public Class clsCameraCalibrationParameters
         StartPoint = 0
         increment = 1
 
-        Dim boarder As Single = 0
+        Dim border As Single = 0
 
         Select Case _PointLocation
             Case PointLocation.West
@@ -346,14 +337,14 @@ Partial Public Class clsCameraCalibrationParameters
 
                 limit = CInt(Me.ImageSize.Width / 2)
                 StartPoint = CInt(Me.ImageSize.Width)
-                boarder = Me.ImageSize.Width
+                border = Me.ImageSize.Width
                 increment = -1
 
             Case PointLocation.South
 
                 limit = CInt(Me.ImageSize.Height / 2)
                 StartPoint = CInt(Me.ImageSize.Height)
-                boarder = Me.ImageSize.Height
+                border = Me.ImageSize.Height
                 increment = -1
 
         End Select
@@ -386,9 +377,9 @@ Partial Public Class clsCameraCalibrationParameters
         For i As Integer = 0 To UBound(Newpts)
 
             If IsEastWest(_PointLocation) Then
-                listOfDifferences.Add(Math.Abs(Newpts(i).X - boarder))
+                listOfDifferences.Add(Math.Abs(Newpts(i).X - border))
             Else
-                listOfDifferences.Add(Math.Abs(Newpts(i).Y - boarder))
+                listOfDifferences.Add(Math.Abs(Newpts(i).Y - border))
             End If
 
         Next
@@ -997,9 +988,7 @@ Partial Public Class clsCameraCalibrationParameters
                                     imagePoints() As Drawing.PointF,
                                     IntrinsicParams As IntrinsicCameraParameters) As ExtrinsicCameraParameters
 
-        Dim extrinsi As ExtrinsicCameraParameters = CameraCalibration.FindExtrinsicCameraParams2(ObjPoints, imagePoints, IntrinsicParams)
-
-        Return extrinsi
+        Return CameraCalibration.FindExtrinsicCameraParams2(ObjPoints, imagePoints, IntrinsicParams)
 
     End Function
 
