@@ -308,14 +308,14 @@ Partial Public Class clsCheck2Dcalibration
         y = (uvMarker.Y - Model.cc.Y) / Model.fc.Y
 
         'take a first guess at the undistoret coords, given the uv distorted coordinates.
-        Dim k1, k2, k3, k4, k5, r2, rf, delx, dely, xu, yu As Single
+        Dim k1, k2, k3, p1, p2, r2, rf, delx, dely, xu, yu As Single
         ' kc holds the third radial term at index 4 and the two tangential terms at indexes 2 and
         ' 3, so the order of these reads matters.
         k1 = Model.kc(0)
         k2 = Model.kc(1)
         k3 = Model.kc(4)
-        k4 = Model.kc(2)
-        k5 = Model.kc(3)
+        p1 = Model.kc(2)
+        p2 = Model.kc(3)
 
         xu = x
         yu = y
@@ -324,8 +324,8 @@ Partial Public Class clsCheck2Dcalibration
         For i = 1 To 20      'iterate to 20 times  
             r2 = xu ^ 2 + yu ^ 2
             rf = 1 + r2 * k1 + k2 * r2 ^ 2 + k3 * r2 ^ 3
-            delx = 2 * k4 * xu * yu + k5 * (r2 + 2 * xu ^ 2)
-            dely = k4 * (r2 + 2 * yu ^ 2) + 2 * k5 * xu * yu
+            delx = 2 * p1 * xu * yu + p2 * (r2 + 2 * xu ^ 2)
+            dely = p1 * (r2 + 2 * yu ^ 2) + 2 * p2 * xu * yu
 
             xu = (x - delx) / rf
             yu = (y - dely) / rf
@@ -420,25 +420,24 @@ Partial Public Class clsCheck2Dcalibration
 #End Region
 
     Public Shared Function ReadUVfromCSV(ByVal filename As String) As List(Of System.Windows.Point)
-        Dim sw = New IO.StreamReader(filename)
+        Dim reader = New IO.StreamReader(filename)
         Dim output As New List(Of Point)
         Dim line As String
-        Do Until sw.EndOfStream
-            line = sw.ReadLine
+        Do Until reader.EndOfStream
+            line = reader.ReadLine
             Dim sarray() As String = line.Split(",")
             ' Lines with fewer than two fields are skipped, and any fields after the second are
             ' ignored.
             If sarray.Count >= 2 Then
                 ' Val gives 0 for text that does not start with a number, so a header row is read
                 ' in as (0, 0). Val always uses '.' as the decimal separator.
-                Dim dv As Double = Val(sarray(0))
-                Dim dx As Double = Val(sarray(1))
-                Dim p As New Point(dv, dx)
-                output.Add(New Point(dv, dx))
+                Dim u As Double = Val(sarray(0))
+                Dim v As Double = Val(sarray(1))
+                output.Add(New Point(u, v))
             End If
 
         Loop
-        sw.Close()
+        reader.Close()
 
         Return output
     End Function
