@@ -76,8 +76,7 @@ Public Class clsImageUtilities
                     bm = Image.FromStream(fs)
                     ' Converts to single-channel 8-bit grey while the file is still open; the result
                     ' is typed as Object, so callers must cast it to Image(Of Gray, Byte).
-                    Dim ImageEmgu = New Emgu.CV.Image(Of Gray, Byte)(bm)
-                    Return ImageEmgu
+                    Return New Emgu.CV.Image(Of Gray, Byte)(bm)
                 End If
             End Using
         End If

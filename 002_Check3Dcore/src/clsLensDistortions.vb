@@ -52,8 +52,7 @@ Public Class clsLensDistortions
         Dim UndistortedPoint As Windows.Point = CalUnDistortedPoints(DistortedPoint)
         ' The distortion is the pixel distance between the distorted and undistorted points. For
         ' example, a shift of (3, 4) gives 5.
-        Dim dist As Single = CSng(Math.Sqrt((DistortedPoint.X - UndistortedPoint.X) ^ 2 + (DistortedPoint.Y - UndistortedPoint.Y) ^ 2))
-        Return dist
+        Return CSng(Math.Sqrt((DistortedPoint.X - UndistortedPoint.X) ^ 2 + (DistortedPoint.Y - UndistortedPoint.Y) ^ 2))
     End Function
 
     Public ReadOnly Property fc() As Windows.Point

@@ -37,7 +37,6 @@ Public Class clsSettings
         End Try
     End Function
     Public Shared Sub LoadXML()
-        Dim local As New clsSettings()
         Try
             Using fs As System.IO.FileStream = New System.IO.FileStream(Filename, System.IO.FileMode.Open)
                 mySettings = CType(serialize.Deserialize(fs), clsSettings)
