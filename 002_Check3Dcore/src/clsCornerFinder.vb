@@ -471,7 +471,7 @@ Public Class clsCornerFinder
         Dim widen_add, deepen_add As Integer
         deepen_add = 0
         widen_add = 0
-        If bIsRow = True Then
+        If bIsRow Then
             widen_add = 2
         Else : deepen_add = 2
         End If
@@ -518,7 +518,7 @@ Public Class clsCornerFinder
         For j As Integer = 0 To numsize - 1
             For i As Integer = 0 To numsize - 1
 
-                If bIsRow = True Then
+                If bIsRow Then
                     ' Reading at offset 1 centres the kernel so b(1) lands on the sample itself.
                     outatemp(i, j) = atempConvoluted(i + 1, j)
                 Else ' this is if the bisrow is false

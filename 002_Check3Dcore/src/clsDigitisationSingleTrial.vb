@@ -41,7 +41,7 @@ Public Class clsDigitisationSingleTrial
         ''' </summary>
         Public ReadOnly Property IsNull As Boolean
             Get
-                If ptPixels.X = 0 Then Return True
+                Return ptPixels.X = 0
             End Get
         End Property
     End Structure
@@ -169,8 +169,7 @@ Public Class clsDigitisationSingleTrial
     Public ReadOnly Property IsPointAtFrameAndMarkerID(ByVal FrameIndex As Integer, ByVal MarkerID As Integer) As Boolean
         Get
             Dim P As DIGITISED_POINT = PointAtFrameAndMarkerID(FrameIndex, MarkerID)
-            If P.ptPixels.X = 0 Then Return False
-            Return True
+            Return P.ptPixels.X <> 0
         End Get
     End Property
 

@@ -32,11 +32,7 @@ Public Class clsImageUtilities
         FileFormats.Add(".png")
         ' The extension is lowercased first, so ".JPG" is accepted; a name without an extension
         ' gives "" and is rejected.
-        If FileFormats.IndexOf(System.IO.Path.GetExtension(filename).ToLower) = -1 Then
-            Return False
-        Else
-            Return True
-        End If
+        Return FileFormats.IndexOf(System.IO.Path.GetExtension(filename).ToLower) <> -1
     End Function
 
     Public Shared Function LoadPhoto(ByVal filename As String, Optional ByVal NewSize As System.Drawing.Size = Nothing) As Bitmap

@@ -223,8 +223,7 @@ Public Class clsMarkerConfig
             If UniqueID = "" Then Return False
             Dim checkFilename As String = MarkerFilename(UniqueID & "." & clsMarkerConfig.Ext)
 
-            If IO.File.Exists(checkFilename) Then Return True
-            Return False
+            Return IO.File.Exists(checkFilename)
         End Get
     End Property
 

@@ -80,7 +80,7 @@ Public Class clsPlanarPointsConfig
                 Return 0
             Else
                 For i As Integer = 0 To Me.TotalPointCount - 1
-                    If PlanarPoints(i).IsUsedInCalibration = True Then
+                    If PlanarPoints(i).IsUsedInCalibration Then
                         intRes += 1
                     End If
                 Next
