@@ -23,13 +23,13 @@ Public Class clsAccuracyCheckerboard
     Public TotalReprojError As Single
 
     ''' <summary>
-    ''' doneList holds camera 0's images and needsCheckingList camera 1's; both are paired in
+    ''' Camera0Files holds camera 0's images and Camera1Files camera 1's; both are paired in
     ''' name order.
     ''' </summary>
-    Public Sub New(ByVal SquareSize As Single, ByVal SquareCount As Integer, ByVal StereoCalib As clsStereoCalibration, ByVal doneList As List(Of String), ByVal needsCheckingList As List(Of String))
+    Public Sub New(ByVal SquareSize As Single, ByVal SquareCount As Integer, ByVal StereoCalib As clsStereoCalibration, ByVal Camera0Files As List(Of String), ByVal Camera1Files As List(Of String))
         Me.StereoCalib = StereoCalib
-        Files(0) = doneList
-        Files(1) = needsCheckingList
+        Files(0) = Camera0Files
+        Files(1) = Camera1Files
         For i As Integer = 0 To 1
             Files(i).Sort(StringComparer.OrdinalIgnoreCase)
             Extraction(i) = New clsCameraCalibrationParameters(SquareSize, SquareCount)
