@@ -16,11 +16,11 @@ Partial Public Class clsDLT
     ''' <summary>
     ''' The low-level implementation of the DLT calculations
     ''' </summary>
-    Private _clsDLT As DotNetMatrix.DLT_2D
+    Private _DLT2D As DotNetMatrix.DLT_2D
 
     ''' <summary>
     ''' A single shared serializer is built once for the type. It writes only the public fields
-    ''' PlanarPointsConfig and DLTcoeffs, so sFilename and _clsDLT are not saved.
+    ''' PlanarPointsConfig and DLTcoeffs, so sFilename and _DLT2D are not saved.
     ''' </summary>
     Private Shared serialize As New XmlSerializer(GetType(clsDLT))
 
@@ -83,11 +83,11 @@ Partial Public Class clsDLT
         Next
 
         ' If the DLT_2D class has not been set up then do it now
-        If _clsDLT Is Nothing Then Me.Calc(Me.PlanarPointsConfig)
+        If _DLT2D Is Nothing Then Me.Calc(Me.PlanarPointsConfig)
         ' If the calibration still could not be built, Nothing is returned for the whole list.
-        If _clsDLT Is Nothing Then Return Nothing
+        If _DLT2D Is Nothing Then Return Nothing
 
-        Dim xyrecon As GeneralMatrix = _clsDLT.Reconstruct(source)
+        Dim xyrecon As GeneralMatrix = _DLT2D.Reconstruct(source)
 
         Dim listResult As New List(Of Windows.Point)
         For i As Integer = 0 To UV.Count - 1

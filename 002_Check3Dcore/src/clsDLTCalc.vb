@@ -2,11 +2,11 @@ Partial Public Class clsDLT
 
     ''' <summary>
     ''' Fits the DLT to the points of the configuration that are used in calibration. With fewer
-    ''' than four such points no DLT can be fitted and _clsDLT stays Nothing.
+    ''' than four such points no DLT can be fitted and _DLT2D stays Nothing.
     ''' </summary>
     Public Sub Calc(PlanarPointsConfig As clsPlanarPointsConfig)
         Me.PlanarPointsConfig = PlanarPointsConfig
-        _clsDLT = Nothing
+        _DLT2D = Nothing
         If PlanarPointsConfig Is Nothing OrElse PlanarPointsConfig.PointCountUsedInCalibration < 4 Then Exit Sub
 
         Dim xy As New List(Of Double())
@@ -18,8 +18,8 @@ Partial Public Class clsDLT
             End If
         Next
 
-        _clsDLT = New DotNetMatrix.DLT_2D(xy.ToArray, uv.ToArray)
-        DLTcoeffs = Array.ConvertAll(_clsDLT.Coefficients, Function(c) CSng(c))
+        _DLT2D = New DotNetMatrix.DLT_2D(xy.ToArray, uv.ToArray)
+        DLTcoeffs = Array.ConvertAll(_DLT2D.Coefficients, Function(c) CSng(c))
     End Sub
 
 End Class
