@@ -238,7 +238,7 @@ Partial Public Class clsCameraCalibrationParameters
 
         Dim _model As CAMERA_MODEL = Me.Models(ModelIndex)
 
-        Dim xx, yy, k1, k2, k3, k6, p1, p2, r2, deltaX, deltaY, xnew, ynew As Single
+        Dim xx, yy, k1, k2, k3, radialFactor, p1, p2, r2, deltaX, deltaY, xnew, ynew As Single
 
         xx = (uvMarker.X - _model.cc.X) / _model.fc.X
         yy = (uvMarker.Y - _model.cc.Y) / _model.fc.Y
@@ -263,12 +263,12 @@ Partial Public Class clsCameraCalibrationParameters
 
             r2 = xnew ^ 2 + ynew ^ 2
 
-            k6 = 1 + k1 * r2 + k2 * r2 ^ 2 + k3 * r2 ^ 3
+            radialFactor = 1 + k1 * r2 + k2 * r2 ^ 2 + k3 * r2 ^ 3
             deltaX = 2 * p1 * xnew * ynew + p2 * (r2 + 2 * xnew ^ 2)
             deltaY = p1 * (r2 + 2 * ynew ^ 2) + 2 * p2 * xnew * ynew
 
-            xnew = (xx - deltaX) / k6
-            ynew = (yy - deltaY) / k6
+            xnew = (xx - deltaX) / radialFactor
+            ynew = (yy - deltaY) / radialFactor
 
         Next
 
