@@ -32,11 +32,7 @@ Public Class clsImageUtilities
         FileFormats.Add(".png")
         ' The extension is lowercased first, so ".JPG" is accepted; a name without an extension
         ' gives "" and is rejected.
-        If FileFormats.IndexOf(System.IO.Path.GetExtension(filename).ToLower) = -1 Then
-            Return False
-        Else
-            Return True
-        End If
+        Return FileFormats.IndexOf(System.IO.Path.GetExtension(filename).ToLower) <> -1
     End Function
 
     Public Shared Function LoadPhoto(ByVal filename As String, Optional ByVal NewSize As System.Drawing.Size = Nothing) As Bitmap
@@ -76,8 +72,7 @@ Public Class clsImageUtilities
                     bm = Image.FromStream(fs)
                     ' Converts to single-channel 8-bit grey while the file is still open; the result
                     ' is typed as Object, so callers must cast it to Image(Of Gray, Byte).
-                    Dim ImageEmgu = New Emgu.CV.Image(Of Gray, Byte)(bm)
-                    Return ImageEmgu
+                    Return New Emgu.CV.Image(Of Gray, Byte)(bm)
                 End If
             End Using
         End If
